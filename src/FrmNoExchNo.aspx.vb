@@ -172,7 +172,7 @@ Partial Class FrmNoExchNo
         Dim old4planCode As String, old5PlanCode As String, oldOulCode As String, oldBgtDepNo As String
         Dim sum4 As Double, sum5 As Double, sum6 As Double
         StrCol = "  GBAL4PlanCode, GBAL5PlanCode, GBAOulCode, acpBgtUnitNo,  acpMarkDate,   acmWordNum, acmNo1 "
-        dt = DB.LSBAct.DAT.ReportClass.GetReport31DT(intDefYear, TBEDate.Text, DDLPlan.SelectedValue,
+        dt = ReportClass.GetReport31DT(intDefYear, TBEDate.Text, DDLPlan.SelectedValue,
              DDLOul.SelectedValue, DDLBgtDep.SelectedValue, Nothing, StrCol)
 
         With dt
@@ -356,7 +356,7 @@ Partial Class FrmNoExchNo
 
         Dim old4planCode As String, old5PlanCode As String, oldOulCode As String, oldBgtDepNo As String
         Dim sum4 As Double, sum5 As Double, sum6 As Double
-        dt = DB.LSBAct.DAT.ReportClass.GetReport31DT(intDefYear, TBEDate.Text, DDLPlan.SelectedValue,
+        dt = ReportClass.GetReport31DT(intDefYear, TBEDate.Text, DDLPlan.SelectedValue,
              DDLOul.SelectedValue, DDLBgtDep.SelectedValue, Nothing, Nothing)
 
         With dt
@@ -554,7 +554,7 @@ Partial Class FrmNoExchNo
             End If
         End If
 
-        dt = DB.LSBAct.DAT.ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue,
+        dt = ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue,
              tmpPlanCode, tmpOulCode, DDLBgtDep.SelectedValue, Nothing, Nothing, tmpFlag, "1")
         intIdx = -1
 
@@ -701,7 +701,7 @@ Partial Class FrmNoExchNo
         Dim dt As DataTable
         Dim intIdx As Int32
 
-        dt = DB.LSBAct.DAT.ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue,
+        dt = ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue,
              DDLPlan.SelectedValue, DDLOul.SelectedValue, DDLBgtDep.SelectedValue, Nothing, Nothing, Nothing, Nothing)
         intIdx = -1
 
@@ -1199,7 +1199,7 @@ Partial Class FrmNoExchNo
             PlanCode = Me.DDLBizName.SelectedValue.Split(":")(0)
             BizName = Me.DDLBizName.SelectedValue.Split(":")(1)
         End If
-        dt = DB.LSBAct.DAT.ReportClass.GetReport33DT(TBSDate.Text, TBEDate.Text, intDefYear,
+        dt = ReportClass.GetReport33DT(TBSDate.Text, TBEDate.Text, intDefYear,
                                                      DDLBgtDep.SelectedValue,
                                                      DDLWorkDep.SelectedValue,
                                                      Val(PlanCode), OulCode, PlanName,
@@ -1518,7 +1518,7 @@ Partial Class FrmNoExchNo
 
         Dim Report34Conn As SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
 
-        resultDa = DB.LSBAct.DAT.ReportClass.GetReport34DT(TBSDate.Text, TBEDate.Text, intDefYear,
+        resultDa = ReportClass.GetReport34DT(TBSDate.Text, TBEDate.Text, intDefYear,
                                                             DDLBgtDep.SelectedValue,
                                                             DDLWorkDep.SelectedValue,
                                                             Val(workPlanCode), OulCode, PlanName,
@@ -1607,7 +1607,7 @@ Partial Class FrmNoExchNo
             BizName = Me.DDLBizName.SelectedValue.Split(":")(1)
         End If
         Dim Report34Conn As SqlConnection = Nothing
-        dt = DB.LSBAct.DAT.ReportClass.GetReport34DT(TBSDate.Text, TBEDate.Text, intDefYear,
+        dt = ReportClass.GetReport34DT(TBSDate.Text, TBEDate.Text, intDefYear,
                                                      DDLBgtDep.SelectedValue,
                                                      DDLWorkDep.SelectedValue,
                                                      Val(workPlanCode), OulCode, PlanName,

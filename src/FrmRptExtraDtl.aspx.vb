@@ -1198,8 +1198,8 @@ Partial Class FrmRptExtraDtl
 				' acmNo, acvNo and the nine child key columns. Any use of @EDate, @AcmYear,
 				' @parAcmWordNum and @parOulCode can come only from this text, since the statement
 				' written here does not reference them.
-				Dim strSql7 As String = BaseFun.NewBaseSQL(Nothing, Nothing, intAcmYear, Nothing, Nothing, _
-														strWordNum, Nothing, Nothing, Nothing, Nothing)
+				Dim strSql7 As String = BaseFun.NewBaseSQL(Nothing, Nothing, intAcmYear, Nothing, strWordNum, _
+														Nothing, Nothing, Nothing, Nothing, Nothing)
 
 				' Deletes every Report7 row for the document number before reinsertion; both
 				' statements go out in one batch on the transaction's command.

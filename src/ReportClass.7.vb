@@ -66,7 +66,7 @@ Partial Public Class ReportClass
             If PayDetailTmpTableName <> Nothing Then
                 tSQL &= PayDetailTmpTableName & vbCrLf
             Else
-                tSQL &= " ( " & DB.LSBAct.DAT.CheckBudget.GetPayDetailSQL(Nothing, Nothing, acmYear, Nothing, Nothing) & "  ) " & vbCrLf
+                tSQL &= " ( " & GetPayDetailSQL(Nothing, Nothing, acmYear, Nothing, Nothing) & "  ) " & vbCrLf
             End If
         End If
 
