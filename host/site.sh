@@ -63,7 +63,7 @@ runtests() {
   runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
   local rc=0
   SYNEFEN_SITE="http://127.0.0.1:$WEBPORT" mono "$runner" \
-    "$ROOT/tests/UISyneFenWeb.Tests/bin/UISyneFenWeb.Tests.dll" -noappdomain -xml "$RUN/results.xml" || rc=$?
+    "$ROOT/tests/UISyneFenWeb.Tests/bin/UISyneFenWeb.Tests.dll" -xml "$RUN/results.xml" || rc=$?
   local a
   a=$(grep -o '<assembly [^>]*>' "$RUN/results.xml" | head -n 1)
   echo "$(sed 's/.* passed="\([0-9]*\)".*/\1/' <<<"$a") passed, $(sed 's/.* failed="\([0-9]*\)".*/\1/' <<<"$a") failed, $(sed 's/.* skipped="\([0-9]*\)".*/\1/' <<<"$a") skipped"

@@ -16,6 +16,7 @@
         </table>
         <asp:Button ID="BtnLogin" runat="server" Text="登入" />
         <asp:Label ID="LblUser" runat="server" />
+        <ul><asp:PlaceHolder ID="PHMenu" runat="server" /></ul>
     </form>
 </body>
 </html>

@@ -9,4 +9,5 @@ Partial Public Class _Default
     Protected WithEvents TBUnitNo As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents BtnLogin As Global.System.Web.UI.WebControls.Button
     Protected WithEvents LblUser As Global.System.Web.UI.WebControls.Label
+    Protected WithEvents PHMenu As Global.System.Web.UI.WebControls.PlaceHolder
 End Class

@@ -79,6 +79,14 @@ Public Class SiteClient
         Return If(m.Success, WebUtility.HtmlDecode(m.Groups(1).Value), Nothing)
     End Function
 
+    ' The cells of each row of the tables in the last response (a downloaded sheet or a grid),
+    ' as text without markup.
+    Public Function Rows() As List(Of List(Of String))
+        Return Regex.Matches(Html, "<tr[^>]*>(.*?)</tr>", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Cast(Of Match)().
+            Select(Function(r) Regex.Matches(r.Groups(1).Value, "<t[dh][^>]*>(.*?)</t[dh]>", RegexOptions.IgnoreCase Or RegexOptions.Singleline).
+                Cast(Of Match)().Select(Function(c) WebUtility.HtmlDecode(Regex.Replace(c.Groups(1).Value, "<[^>]*>", "")).Trim()).ToList()).ToList()
+    End Function
+
     ' Texts of the alerts the last response shows.
     Public Function Alerts() As List(Of String)
         Return Regex.Matches(Html, "alert\(""((?:[^""\\]|\\.)*)""\)").Cast(Of Match)().
