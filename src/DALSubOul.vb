@@ -74,11 +74,11 @@ Public Class DALSubOul
 "
         End If
 
-        strSql += "  From  codSubsidyOutlay S 
+        strSql += "  From  codSubsidyOutlay S Join codOutlayCode O ON S.codCodeVer = O.codCodeVer And S.OutlayCode = O.oulOutlayCode 
                                 Where 1=1 
 "
         If parcodCodeVer > 0 Then
-            strSql += " And codCodeVer =  @parcodCodeVer"
+            strSql += " And S.codCodeVer =  @parcodCodeVer"
         End If
         If parSubCatCode <> Nothing Then
             strSql += " And SubCatCode =  @parSubCatCode"

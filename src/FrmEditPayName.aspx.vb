@@ -22,6 +22,8 @@ Public Class FrmEditPayName
         intAcpPayNo = Val(Request.QueryString("acppayno") & "")
         intAcpPayNo1 = Val(Request.QueryString("acppayno1") & "")
         intAcmNoPrv = Request.QueryString("acmnoprv")
+        ' The name is read and written on the header row, IsNull(acmNoPrv, acmNo) as the other pages join it.
+        If intAcmNoPrv = 0 Then intAcmNoPrv = intAcmNo
         If intAcpPayNo1 > 0 Then
             Label1.Text = "轉正階段"
         ElseIf intAcpPayNo > 0 Then
@@ -73,13 +75,13 @@ Public Class FrmEditPayName
     Private Function GetPayName() As String
         Dim strSql As String
         If intAcpPayNo > 0 Then
-            strSql = " Select acpPayName From actPay  Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNo & " And acpPayYear=" & intAcpPayYear & " And acpPayNo=" & intAcpPayNo
+            strSql = " Select acpPayName From actPay  Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNoPrv & " And acpPayYear=" & intAcpPayYear & " And acpPayNo=" & intAcpPayNo
         ElseIf intAcmNo2 > 0 Then
-            strSql = " Select acmPayName From actMain2  Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNo & " And acmNo1=" & intAcmNo1 & " And acmNo2=" & intAcmNo2
+            strSql = " Select acmPayName From actMain2  Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNoPrv & " And acmNo1=" & intAcmNo1 & " And acmNo2=" & intAcmNo2
         ElseIf intAcmNo1 > 0 Then
-            strSql = " Select acmPayName From actMain1 Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNo & " And acmNo1=" & intAcmNo1
+            strSql = " Select acmPayName From actMain1 Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNoPrv & " And acmNo1=" & intAcmNo1
         ElseIf intAcmNo > 0 Then
-            strSql = " Select acmPayName From actMain Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNo
+            strSql = " Select acmPayName From actMain Where acmYear=" & intAcmYear & " And acmNo=" & intAcmNoPrv
         End If
 
         Try

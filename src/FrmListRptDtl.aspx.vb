@@ -178,7 +178,7 @@ Partial Class FrmListRptDtl
             End If
         End If
 
-        Call ToolsFun.WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, , strPlanCode, , System.DateTime.Today.Date, , ":", True, , strOulWhere, , True))
+        Call ToolsFun.WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, , strPlanCode, , System.DateTime.Today.Date, , ":", True, , strOulWhere, , True), "......")
 
         If parOulCode <> Nothing Then
             ' The reselect key uses the plan year when a plan is chosen and the session year
@@ -560,10 +560,10 @@ Partial Class FrmListRptDtl
         ' money and exchange number take precedence over actPayVisa's.
         strSql = strSql & " From (actPay P Join actPayVisa PV On P.acmYear =@parAcmYear And PV.acmYear= @parAcmYear " & vbCrLf & _
                           " And P.acmYear =PV.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) " & vbCrLf & _
-                          " And P.acpPayNo=PV.acpPayNo And P.acpPayNo=PV.acpPayNo) " & vbCrLf & _
+                          " And P.acpPayNo=PV.acpPayNo And P.acpPayYear=PV.acpPayYear) " & vbCrLf & _
                           " Left Join ( actPay1 P1 Join actPayVisa1 PV1 On P1.acmYear =@parAcmYear And PV1.acmYear = @parAcmYear " & vbCrLf & _
                           "             And P1.acmYear =PV1.acmYear And P1.acmNo=IsNull(PV1.acmNoPrv, PV1.acmNo) And P1.acpPayNo=PV1.acpPayNo " & vbCrLf & _
-                          "             And P1.acpPayNo1=PV1.acpPayNo1 ) " & vbCrLf & _
+                          "             And P1.acpPayNo1=PV1.acpPayNo1 And P1.acpPayYear=PV1.acpPayYear ) " & vbCrLf & _
                           " On PV1.acmYear =PV.acmYear And PV1.acmNo=PV.acmNo And PV1.acvNo =PV.acvNo " & vbCrLf & _
                           "    And PV1.acmNo1=PV.acmNo1 And PV1.acvNo1=PV.acvNo1 " & vbCrLf & _
                           "    And PV1.acmNo2=PV.acmNo2 And PV1.acvNo2=PV.acvNo2 " & vbCrLf & _
@@ -596,6 +596,13 @@ Partial Class FrmListRptDtl
         If DDLPlanName.SelectedValue <> "" Then
             strSql = strSql & " And IsNull(PV1.acvPlanCode, PV.acvPlanCode) Like  @parPlanCode "
         End If
+        ' The date range is the pay date (the split payment's when there is one); outlay and work
+        ' unit narrow the list as they do in LoadDataSet.
+        Dim strPayDate As String = " IsNull(LTRIM(IsNull(P1.acpPayYear1, P1.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1.acpPayDay),2), LTRIM(P.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P.acpPayDay),2)) "
+        If TBBDate.Text <> Nothing Then strSql = strSql & " And " & strPayDate & ">=@SDate "
+        If TBEDate.Text <> Nothing Then strSql = strSql & " And " & strPayDate & "<=@EDate "
+        If DDLOul.SelectedValue <> Nothing Then strSql = strSql & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like @parOulCode "
+        If DDLWorkDepName.SelectedValue <> Nothing Then strSql = strSql & " And IsNull(M.acmWorkUnitNo,'') = @parAcmWorkDepCode "
         If DDLRptName.SelectedValue = "6" AndAlso DDLStatus.SelectedValue <> "" Then
             strSql = strSql & " And  ( Case When  " & vbCrLf & _
                          "                  (IsNull(gov_y,'')='' And IsNull(gov_n,'')='')  " & vbCrLf & _

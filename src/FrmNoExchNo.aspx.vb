@@ -203,7 +203,7 @@ Partial Class FrmNoExchNo
                     End If
 
                     If ((old5PlanCode <> .Rows(i)("GBAL5PlanCode") & "" And
-                         i > 0) Or i = .Rows.Count - 1) Then
+                         i > 0)) Then
 
                         '統計小計
                         If sum4 > 0 Then
@@ -247,42 +247,6 @@ Partial Class FrmNoExchNo
                         .Rows(i)("GBAL4PlanName") &= Chr(13) & Chr(10) & .Rows(i)("GBAL5PlanName")
                         .Rows(i)("acmWordNum") &= IIf((.Rows(i)("acmNo1") & "") = "", "", "-" & .Rows(i)("acmNo1"))
 
-                        If i = .Rows.Count - 1 Then
-                            '統計小計
-                            If sum4 > 0 Then
-                                AllDt = .NewRow()
-                                AllDt("GroupNo") = j
-                                AllDt("BgtDepName") = "小計"
-                                AllDt("acvMoney") = sum4
-                                .Rows.Add(AllDt)
-                                i = i + 1
-                                oldBgtDepNo = .Rows(i)("acpBgtUnitNo") & ""
-                                sum4 = 0
-                            End If
-                            '統計合計
-                            If sum5 > 0 Then
-                                AllDt = .NewRow()
-                                AllDt("GroupNo") = j
-                                AllDt("GBAOulName") = "合計"
-                                AllDt("acvMoney") = sum5
-                                .Rows.Add(AllDt)
-                                i = i + 1
-                                sum5 = 0
-                                oldOulCode = .Rows(i)("GBAOulCode") & ""
-                            End If
-                            '作截至上一月止
-                            AllDt = .NewRow()
-                            AllDt("GroupNo") = j
-                            AllDt("GBAL4PlanName") = .Rows(i - 2)("GBAL4PlanName") & _
-                                                     Chr(13) & Chr(10) & .Rows(i - 2)("GBAOulCode") &
-                                                     "00" & .Rows(i - 2)("GBAOulName")
-                            AllDt("GBAOulName") = "截至本月止"
-                            AllDt("acvMoney") = sum6
-                            .Rows.Add(AllDt)
-                            i = i + 1
-                            old5PlanCode = (.Rows(i)("GBAL5PlanCode") & "")
-                            sum6 = .Rows(i)("acvMoney")
-                        End If
                     Else
                         '計畫相同但用途別不同時需統計合計
                         .Rows(i)("GroupNo") = j
@@ -291,7 +255,7 @@ Partial Class FrmNoExchNo
                         .Rows(i)("acmWordNum") &= IIf((.Rows(i)("acmNo1") & "") = "", "", "-" & .Rows(i)("acmNo1"))
 
                         If (oldOulCode <> .Rows(i)("GBAOulCode") And
-                           i > 0) OrElse i = .Rows.Count - 1 Then
+                           i > 0) Then
 
 
                             '統計小計
@@ -316,9 +280,10 @@ Partial Class FrmNoExchNo
                             sum5 = .Rows(i)("acvMoney")
                             sum6 += .Rows(i)("acvMoney")
                             j = j + 1
+                            .Rows(i)("GroupNo") = j ' the new outlay's first row opens the new group
                         Else
                             '不同預算機關需統計小計
-                            If (oldBgtDepNo <> .Rows(i)("acpBgtUnitNo") And i > 0) OrElse i = .Rows.Count - 1 Then
+                            If (oldBgtDepNo <> .Rows(i)("acpBgtUnitNo") And i > 0) Then
                                 AllDt = .NewRow()
                                 AllDt("GroupNo") = j
                                 AllDt("BgtDepName") = "小計"
@@ -338,6 +303,42 @@ Partial Class FrmNoExchNo
                         End If
                     End If
 
+                    If i = .Rows.Count - 1 Then
+                        '統計小計
+                        If sum4 > 0 Then
+                            AllDt = .NewRow()
+                            AllDt("GroupNo") = j
+                            AllDt("BgtDepName") = "小計"
+                            AllDt("acvMoney") = sum4
+                            .Rows.Add(AllDt)
+                            i = i + 1
+                            oldBgtDepNo = .Rows(i)("acpBgtUnitNo") & ""
+                            sum4 = 0
+                        End If
+                        '統計合計
+                        If sum5 > 0 Then
+                            AllDt = .NewRow()
+                            AllDt("GroupNo") = j
+                            AllDt("GBAOulName") = "合計"
+                            AllDt("acvMoney") = sum5
+                            .Rows.Add(AllDt)
+                            i = i + 1
+                            sum5 = 0
+                            oldOulCode = .Rows(i)("GBAOulCode") & ""
+                        End If
+                        '作截至上一月止
+                        AllDt = .NewRow()
+                        AllDt("GroupNo") = j
+                        AllDt("GBAL4PlanName") = .Rows(i - 2)("GBAL4PlanName") & _
+                                                 Chr(13) & Chr(10) & .Rows(i - 2)("GBAOulCode") &
+                                                 "00" & .Rows(i - 2)("GBAOulName")
+                        AllDt("GBAOulName") = "截至本月止"
+                        AllDt("acvMoney") = sum6
+                        .Rows.Add(AllDt)
+                        i = i + 1
+                        old5PlanCode = (.Rows(i)("GBAL5PlanCode") & "")
+                        sum6 = .Rows(i)("acvMoney")
+                    End If
                 Loop While i < .Rows.Count - 1
             Else
                 AllDt = .NewRow()
@@ -381,7 +382,7 @@ Partial Class FrmNoExchNo
                         oldBgtDepNo = .Rows(i)("acpBgtUnitNo")
                     End If
                     If ((old5PlanCode <> .Rows(i)("GBCL5PlanCode") And
-                         i > 0) Or i = .Rows.Count - 1) Then
+                         i > 0)) Then
 
                         '統計小計
                         If sum4 > 0 Then
@@ -424,42 +425,6 @@ Partial Class FrmNoExchNo
                         .Rows(i)("PrintDate") = "中華民國" & intDefYear & "年1月1日至" & intDefYear & "年" & TBEDate.Text.Split("/")(1) & "月" & TBEDate.Text.Split("/")(2) & "日"
                         .Rows(i)("GBCL4PlanName") &= Chr(13) & Chr(10) & .Rows(i)("GBCL5PlanName")
                         .Rows(i)("acmWordNum") &= IIf((.Rows(i)("acmNo1") & "") = "", "", "-" & .Rows(i)("acmNo1"))
-                        If i = .Rows.Count - 1 Then
-                            '統計小計
-                            If sum4 > 0 Then
-                                AllDt = .NewRow()
-                                AllDt("GroupNo") = j
-                                AllDt("BgtDepName") = "小計"
-                                AllDt("acvMoney") = sum4
-                                .Rows.Add(AllDt)
-                                i = i + 1
-                                oldBgtDepNo = .Rows(i)("acpBgtUnitNo") & ""
-                                sum4 = 0
-                            End If
-                            '統計合計
-                            If sum5 > 0 Then
-                                AllDt = .NewRow()
-                                AllDt("GroupNo") = j
-                                AllDt("GBCOulName") = "合計"
-                                AllDt("acvMoney") = sum5
-                                .Rows.Add(AllDt)
-                                i = i + 1
-                                sum5 = 0
-                                oldOulCode = (.Rows(i)("GBCOulCode") & "")
-                            End If
-                            '作截至上一月止
-                            AllDt = .NewRow()
-                            AllDt("GroupNo") = j
-                            AllDt("GBCL4PlanName") = .Rows(i - 2)("GBCL4PlanName") &
-                                                     Chr(13) & Chr(10) & .Rows(i - 2)("GBCOulCode") &
-                                                     "00" & .Rows(i - 2)("GBCOulName")
-                            AllDt("GBCOulName") = "截至本月止"
-                            AllDt("acvMoney") = sum6
-                            .Rows.Add(AllDt)
-                            i = i + 1
-                            old5PlanCode = (.Rows(i)("GBCL5PlanCode") & "")
-                            sum6 = .Rows(i)("acvMoney")
-                        End If
                     Else
                         '計畫相同但用途別不同時需統計合計
                         .Rows(i)("GroupNo") = j
@@ -467,7 +432,7 @@ Partial Class FrmNoExchNo
                         .Rows(i)("GBCL4PlanName") &= Chr(13) & Chr(10) & .Rows(i)("GBCL5PlanName")
                         .Rows(i)("acmWordNum") &= IIf((.Rows(i)("acmNo1") & "") = "", "", "-" & .Rows(i)("acmNo1"))
                         If (oldOulCode <> .Rows(i)("GBCOulCode") And
-                           i > 0) OrElse i = .Rows.Count - 1 Then
+                           i > 0) Then
                             '統計小計
                             If sum4 > 0 Then
                                 AllDt = .NewRow()
@@ -490,8 +455,9 @@ Partial Class FrmNoExchNo
                             sum5 = .Rows(i)("acvMoney")
                             sum6 += .Rows(i)("acvMoney")
                             j = j + 1
+                            .Rows(i)("GroupNo") = j ' the new outlay's first row opens the new group
                         Else
-                            If (oldBgtDepNo <> .Rows(i)("acpBgtUnitNo") And i > 0) OrElse i = .Rows.Count - 1 Then
+                            If (oldBgtDepNo <> .Rows(i)("acpBgtUnitNo") And i > 0) Then
                                 '不同預算機關需統計小計
                                 AllDt = .NewRow()
                                 AllDt("GroupNo") = j
@@ -510,6 +476,42 @@ Partial Class FrmNoExchNo
                             End If
 
                         End If
+                    End If
+                    If i = .Rows.Count - 1 Then
+                        '統計小計
+                        If sum4 > 0 Then
+                            AllDt = .NewRow()
+                            AllDt("GroupNo") = j
+                            AllDt("BgtDepName") = "小計"
+                            AllDt("acvMoney") = sum4
+                            .Rows.Add(AllDt)
+                            i = i + 1
+                            oldBgtDepNo = .Rows(i)("acpBgtUnitNo") & ""
+                            sum4 = 0
+                        End If
+                        '統計合計
+                        If sum5 > 0 Then
+                            AllDt = .NewRow()
+                            AllDt("GroupNo") = j
+                            AllDt("GBCOulName") = "合計"
+                            AllDt("acvMoney") = sum5
+                            .Rows.Add(AllDt)
+                            i = i + 1
+                            sum5 = 0
+                            oldOulCode = (.Rows(i)("GBCOulCode") & "")
+                        End If
+                        '作截至上一月止
+                        AllDt = .NewRow()
+                        AllDt("GroupNo") = j
+                        AllDt("GBCL4PlanName") = .Rows(i - 2)("GBCL4PlanName") &
+                                                 Chr(13) & Chr(10) & .Rows(i - 2)("GBCOulCode") &
+                                                 "00" & .Rows(i - 2)("GBCOulName")
+                        AllDt("GBCOulName") = "截至本月止"
+                        AllDt("acvMoney") = sum6
+                        .Rows.Add(AllDt)
+                        i = i + 1
+                        old5PlanCode = (.Rows(i)("GBCL5PlanCode") & "")
+                        sum6 = .Rows(i)("acvMoney")
                     End If
                 Loop Until i = .Rows.Count - 1
             Else
@@ -836,7 +838,7 @@ Partial Class FrmNoExchNo
             Case "Report32"
                 dtData = GetNoExchNoDataTable()
                 If bolGroupData Then
-                    tmpStr = "GroupData"
+                    tmpStr = "GroupNo"
                 Else
                     tmpStr = ""
                 End If
@@ -1187,13 +1189,20 @@ Partial Class FrmNoExchNo
     Private Function GetReport33DT() As DataTable
         Dim PlanCode As String, OulCode As String, BizName As String, PlanName As String
         Dim dt As DataTable
-        If Me.DDLPlan.SelectedValue <> "" Then
+        ' A (全部(本年度)), B (全部(以前年度)) and the previous-year plans and outlays (bare codes) have no ':'.
+        If Me.DDLPlan.SelectedValue.Contains(":") Then
             PlanCode = Me.DDLPlan.SelectedValue.Split(":")(0)
             PlanName = Me.DDLPlan.SelectedValue.Split(":")(1)
+        ElseIf Me.DDLPlan.SelectedValue = "A" Then
+            PlanCode = intDefYear
+        ElseIf Me.DDLPlan.SelectedValue <> "B" Then
+            PlanName = Me.DDLPlan.SelectedValue
         End If
-        If Me.DDLOul.SelectedValue <> "" Then
+        If Me.DDLOul.SelectedValue.Contains(":") Then
             PlanCode = Me.DDLOul.SelectedValue.Split(":")(0)
             OulCode = Me.DDLOul.SelectedValue.Split(":")(1)
+        Else
+            OulCode = Me.DDLOul.SelectedValue
         End If
         If Me.DDLBizName.SelectedValue <> "" Then
             PlanCode = Me.DDLBizName.SelectedValue.Split(":")(0)
@@ -1499,6 +1508,8 @@ Partial Class FrmNoExchNo
                 RptFlag = "0" : PlanName = "" : workPlanCode = intDefYear
             ElseIf Me.DDLPlan.SelectedValue = "B" Then
                 RptFlag = "1" : PlanName = ""
+            ElseIf Me.DDLPlan.SelectedValue.IndexOf(":") < 0 Then
+                RptFlag = "1" : PlanName = Me.DDLPlan.SelectedValue
             Else
                 workPlanCode = Me.DDLPlan.SelectedValue.Split(":")(0)
                 PlanName = Me.DDLPlan.SelectedValue.Split(":")(1)
@@ -1527,8 +1538,8 @@ Partial Class FrmNoExchNo
                                                             TBMemo.Text, DDLBgtSource.SelectedValue,
                                                             DDLAcvExchNoStatus.SelectedValue, TBAcvExchNo.Text,
                                                             DDLMoneyKind.SelectedValue, IIf(CBShowDataType.Checked, True, False),
-                                                            Val(Replace(TBBMoney.Text, ",", "")), Val(Replace(TBBMoney.Text, ",", "")),
-                                                            Report34Conn, Nothing)
+                                                            Val(Replace(TBBMoney.Text, ",", "")), Val(Replace(TBEMoney.Text, ",", "")),
+                                                            Report34Conn, RptFlag)
 
         Dim DateStr As String, tmpDt As DataTable
         Dim tmpWord As String, tmpW1 As String, tmpW2 As String, tmpW3 As String

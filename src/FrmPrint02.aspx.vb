@@ -211,11 +211,8 @@ Public Class FrmPrint02
                 If strGBAL4PlanCode <> tmpDt.Rows(intCnt)("GBAL4PlanCode") & "" Then
                     strGBAL4PlanCode = tmpDt.Rows(intCnt)("GBAL4PlanCode") & ""
                 End If
-                ' And binds tighter than Or, so this reads as (L5 plan changed and this is not
-                ' the first row) or this is the last row. The last row always takes this
-                ' branch. Its group is closed before it is handled, and closed again after it
-                ' further down.
-                If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBAL5PlanCode") & "" And intCnt > 0 Or intCnt = tmpDt.Rows.Count - 1 Then
+                ' An L5 plan change (not on the first row) closes the previous plan's group.
+                If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBAL5PlanCode") & "" And intCnt > 0 Then
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -279,51 +276,6 @@ Public Class FrmPrint02
                     ' 'A' with number 12 becomes 'A-12'.
                     tmpDt.Rows(intCnt)("acmWordNum") &= IIf(tmpDt.Rows(intCnt)("acmNo1") & "" = "", "", "-" & tmpDt.Rows(intCnt)("acmNo1"))
 
-                    ' This is reached only when the current row is the last one. The closing
-                    ' rows are appended with Add, after that row, instead of inserted before
-                    ' it.
-                    If intCnt = tmpDt.Rows.Count - 1 Then
-
-                        If dblBgtDepTollMoney > 0 Then '要插入部門小計
-
-                            Dim newRow As DataRow = tmpDt.NewRow()
-                            newRow("GroupNo") = intGroupNo
-                            newRow("BgtDepName") = "小計"
-                            newRow("acvMoney") = dblBgtDepTollMoney
-
-                            tmpDt.Rows.Add(newRow)
-                            ' After Add, intCnt points at the row just appended, so the reads
-                            ' below take their values from that summary row.
-                            intCnt = intCnt + 1
-                            strBgtUnitNo = tmpDt.Rows(intCnt)("acpBgtUnitNo") & ""
-                            dblBgtDepTollMoney = 0
-                        End If
-                        If dblOulTollMoney > 0 Then '要插入支出用途小計
-
-                            Dim newRow As DataRow = tmpDt.NewRow()
-                            newRow("GroupNo") = intGroupNo
-                            newRow("GBAOulName") = "合計"
-                            newRow("acvMoney") = dblOulTollMoney
-
-                            tmpDt.Rows.Add(newRow)
-                            intCnt = intCnt + 1
-                            dblOulTollMoney = 0
-                            strGBAOulCode = tmpDt.Rows(intCnt)("GBAOulCode") & ""
-                        End If
-
-                        Dim newRow3 As DataRow = tmpDt.NewRow()
-                        newRow3("GroupNo") = intGroupNo
-                        newRow3("GBAL4PlanName") = tmpDt.Rows(intCnt - 2)("GBAL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBAOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBAOulName")
-                        newRow3("GBAOulName") = "截至本月止"
-                        newRow3("acvMoney") = dblAllTollMoney
-
-                        tmpDt.Rows.Add(newRow3)
-                        intCnt = intCnt + 1
-                        strGBAL5PlanCode = tmpDt.Rows(intCnt)("GBAL5PlanCode") & ""
-                        dblAllTollMoney = tmpDt.Rows(intCnt)("acvMoney")
-
-                    End If
-
                 Else
 
                     tmpDt.Rows(intCnt)("GroupNo") = intGroupNo
@@ -333,7 +285,7 @@ Public Class FrmPrint02
                     ' This is tested before the department change, so when both change only
                     ' this branch runs, and it closes the department too. The department
                     ' subtotal is inserted first and ends up above the 合計 row.
-                    If (strGBAOulCode <> tmpDt.Rows(intCnt)("GBAOulCode") And intCnt > 0) OrElse intCnt = tmpDt.Rows.Count - 1 Then
+                    If (strGBAOulCode <> tmpDt.Rows(intCnt)("GBAOulCode") And intCnt > 0) Then
                         '支出用途別合計先於部門小計
 
                         If dblBgtDepTollMoney > 0 Then '要插入部門小計
@@ -362,7 +314,8 @@ Public Class FrmPrint02
                         ' the plan-wide to-date total.
                         dblAllTollMoney = dblAllTollMoney + tmpDt.Rows(intCnt)("acvMoney")
                         intGroupNo = intGroupNo + 1
-                    ElseIf (strBgtUnitNo <> tmpDt.Rows(intCnt)("acpBgtUnitNo") And intCnt > 0) OrElse intCnt = tmpDt.Rows.Count - 1 Then
+                        tmpDt.Rows(intCnt)("GroupNo") = intGroupNo ' the new outlay's first row opens the new group
+                    ElseIf (strBgtUnitNo <> tmpDt.Rows(intCnt)("acpBgtUnitNo") And intCnt > 0) Then
 
                         '要插入部門小計
                         Dim newRow As DataRow = tmpDt.NewRow()
@@ -387,6 +340,50 @@ Public Class FrmPrint02
 
                 End If
 
+                ' This is reached only when the current row is the last one. The closing
+                ' rows are appended with Add, after that row, instead of inserted before
+                ' it.
+                If intCnt = tmpDt.Rows.Count - 1 Then
+
+                    If dblBgtDepTollMoney > 0 Then '要插入部門小計
+
+                        Dim newRow As DataRow = tmpDt.NewRow()
+                        newRow("GroupNo") = intGroupNo
+                        newRow("BgtDepName") = "小計"
+                        newRow("acvMoney") = dblBgtDepTollMoney
+
+                        tmpDt.Rows.Add(newRow)
+                        ' After Add, intCnt points at the row just appended, so the reads
+                        ' below take their values from that summary row.
+                        intCnt = intCnt + 1
+                        strBgtUnitNo = tmpDt.Rows(intCnt)("acpBgtUnitNo") & ""
+                        dblBgtDepTollMoney = 0
+                    End If
+                    If dblOulTollMoney > 0 Then '要插入支出用途小計
+
+                        Dim newRow As DataRow = tmpDt.NewRow()
+                        newRow("GroupNo") = intGroupNo
+                        newRow("GBAOulName") = "合計"
+                        newRow("acvMoney") = dblOulTollMoney
+
+                        tmpDt.Rows.Add(newRow)
+                        intCnt = intCnt + 1
+                        dblOulTollMoney = 0
+                        strGBAOulCode = tmpDt.Rows(intCnt)("GBAOulCode") & ""
+                    End If
+
+                    Dim newRow3 As DataRow = tmpDt.NewRow()
+                    newRow3("GroupNo") = intGroupNo
+                    newRow3("GBAL4PlanName") = tmpDt.Rows(intCnt - 2)("GBAL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBAOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBAOulName")
+                    newRow3("GBAOulName") = "截至本月止"
+                    newRow3("acvMoney") = dblAllTollMoney
+
+                    tmpDt.Rows.Add(newRow3)
+                    intCnt = intCnt + 1
+                    strGBAL5PlanCode = tmpDt.Rows(intCnt)("GBAL5PlanCode") & ""
+                    dblAllTollMoney = tmpDt.Rows(intCnt)("acvMoney")
+
+                End If
             Loop While intCnt < tmpDt.Rows.Count - 1
         Else
             ' An empty result still yields one row with the period text, so the export has
@@ -433,7 +430,7 @@ Public Class FrmPrint02
                     strBgtUnitNo = tmpDt.Rows(intCnt)("acpBgtUnitNo")
                 End If
 
-                If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBCL5PlanCode") And intCnt > 0 Or intCnt = tmpDt.Rows.Count - 1 Then
+                If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBCL5PlanCode") And intCnt > 0 Then
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -482,53 +479,13 @@ Public Class FrmPrint02
                     tmpDt.Rows(intCnt)("GBCL4PlanName") &= vbNewLine & tmpDt.Rows(intCnt)("GBCL5PlanName")
                     tmpDt.Rows(intCnt)("acmWordNum") &= IIf(tmpDt.Rows(intCnt)("acmNo1") & "" = "", "", "-" & tmpDt.Rows(intCnt)("acmNo1"))
 
-                    If intCnt = tmpDt.Rows.Count - 1 Then
-
-                        If dblBgtDepTollMoney > 0 Then '要插入部門小計
-
-                            Dim newRow As DataRow = tmpDt.NewRow()
-                            newRow("GroupNo") = intGroupNo
-                            newRow("BgtDepName") = "小計"
-                            newRow("acvMoney") = dblBgtDepTollMoney
-
-                            tmpDt.Rows.Add(newRow)
-                            intCnt = intCnt + 1
-                            strBgtUnitNo = tmpDt.Rows(intCnt)("acpBgtUnitNo") & ""
-                            dblBgtDepTollMoney = 0
-                        End If
-                        If dblOulTollMoney > 0 Then '要插入支出用途小計
-
-                            Dim newRow As DataRow = tmpDt.NewRow()
-                            newRow("GroupNo") = intGroupNo
-                            newRow("GBCOulName") = "合計"
-                            newRow("acvMoney") = dblOulTollMoney
-
-                            tmpDt.Rows.Add(newRow)
-                            intCnt = intCnt + 1
-                            dblOulTollMoney = 0
-                            strGBAOulCode = tmpDt.Rows(intCnt)("GBCOulCode") & ""
-                        End If
-
-                        Dim newRow3 As DataRow = tmpDt.NewRow()
-                        newRow3("GroupNo") = intGroupNo
-                        newRow3("GBCL4PlanName") = tmpDt.Rows(intCnt - 2)("GBCL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBCOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBCOulName")
-                        newRow3("GBCOulName") = "截至本月止"
-                        newRow3("acvMoney") = dblAllTollMoney
-
-                        tmpDt.Rows.Add(newRow3)
-                        intCnt = intCnt + 1
-                        strGBAL5PlanCode = tmpDt.Rows(intCnt)("GBCL5PlanCode") & ""
-                        dblAllTollMoney = tmpDt.Rows(intCnt)("acvMoney")
-
-                    End If
-
                 Else
 
                     tmpDt.Rows(intCnt)("GroupNo") = intGroupNo
                     tmpDt.Rows(intCnt)("PrintDate") = "中華民國" & intDefYear & "年" & "1月1日" & "至" & intDefYear & "年" & TBEDate.Text.Split("/")(1) & "月" & TBEDate.Text.Split("/")(2) & "日"
                     tmpDt.Rows(intCnt)("GBCL4PlanName") &= vbNewLine & tmpDt.Rows(intCnt)("GBCL5PlanName")
                     tmpDt.Rows(intCnt)("acmWordNum") &= IIf(tmpDt.Rows(intCnt)("acmNo1") & "" = "", "", "-" & tmpDt.Rows(intCnt)("acmNo1"))
-                    If (strGBAOulCode <> tmpDt.Rows(intCnt)("GBCOulCode") And intCnt > 0) OrElse intCnt = tmpDt.Rows.Count - 1 Then
+                    If (strGBAOulCode <> tmpDt.Rows(intCnt)("GBCOulCode") And intCnt > 0) Then
                         '支出用途別合計先於部門小計
 
                         If dblBgtDepTollMoney > 0 Then '要插入部門小計
@@ -555,7 +512,8 @@ Public Class FrmPrint02
                         dblOulTollMoney = tmpDt.Rows(intCnt)("acvMoney")
                         dblAllTollMoney = dblAllTollMoney + tmpDt.Rows(intCnt)("acvMoney")
                         intGroupNo = intGroupNo + 1
-                    ElseIf (strBgtUnitNo <> tmpDt.Rows(intCnt)("acpBgtUnitNo") And intCnt > 0) OrElse intCnt = tmpDt.Rows.Count - 1 Then
+                        tmpDt.Rows(intCnt)("GroupNo") = intGroupNo ' the new outlay's first row opens the new group
+                    ElseIf (strBgtUnitNo <> tmpDt.Rows(intCnt)("acpBgtUnitNo") And intCnt > 0) Then
 
                         '要插入部門小計
                         Dim newRow As DataRow = tmpDt.NewRow()
@@ -581,6 +539,45 @@ Public Class FrmPrint02
 
                 End If
 
+                If intCnt = tmpDt.Rows.Count - 1 Then
+
+                    If dblBgtDepTollMoney > 0 Then '要插入部門小計
+
+                        Dim newRow As DataRow = tmpDt.NewRow()
+                        newRow("GroupNo") = intGroupNo
+                        newRow("BgtDepName") = "小計"
+                        newRow("acvMoney") = dblBgtDepTollMoney
+
+                        tmpDt.Rows.Add(newRow)
+                        intCnt = intCnt + 1
+                        strBgtUnitNo = tmpDt.Rows(intCnt)("acpBgtUnitNo") & ""
+                        dblBgtDepTollMoney = 0
+                    End If
+                    If dblOulTollMoney > 0 Then '要插入支出用途小計
+
+                        Dim newRow As DataRow = tmpDt.NewRow()
+                        newRow("GroupNo") = intGroupNo
+                        newRow("GBCOulName") = "合計"
+                        newRow("acvMoney") = dblOulTollMoney
+
+                        tmpDt.Rows.Add(newRow)
+                        intCnt = intCnt + 1
+                        dblOulTollMoney = 0
+                        strGBAOulCode = tmpDt.Rows(intCnt)("GBCOulCode") & ""
+                    End If
+
+                    Dim newRow3 As DataRow = tmpDt.NewRow()
+                    newRow3("GroupNo") = intGroupNo
+                    newRow3("GBCL4PlanName") = tmpDt.Rows(intCnt - 2)("GBCL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBCOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBCOulName")
+                    newRow3("GBCOulName") = "截至本月止"
+                    newRow3("acvMoney") = dblAllTollMoney
+
+                    tmpDt.Rows.Add(newRow3)
+                    intCnt = intCnt + 1
+                    strGBAL5PlanCode = tmpDt.Rows(intCnt)("GBCL5PlanCode") & ""
+                    dblAllTollMoney = tmpDt.Rows(intCnt)("acvMoney")
+
+                End If
             Loop Until intCnt = tmpDt.Rows.Count - 1
         Else
             Dim newRow2 As DataRow = tmpDt.NewRow()
@@ -595,7 +592,7 @@ Public Class FrmPrint02
     End Function
 
     ''' <summary>
-    ''' Builds the Report32 sheet. strL3PlanType tells GetReport32DT how deep to list plans. The
+    ''' Builds the Report32 sheet. strL3PlanType is the budget kind GetReport32DT keeps (0 本年度, 1 以前年度). The
     ''' rows are then labelled from the g1–g6 flags and numbered into zero-padded GroupNo
     ''' values.
     ''' </summary>
@@ -634,7 +631,7 @@ Public Class FrmPrint02
                 strL3PlanType = "1" '一級+二級用此選項
             End If
         End If
-        Dim tmpdt As DataTable = ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue, DDLPlan.SelectedValue, DDLOul.SelectedValue, DDLBgtDep.SelectedValue, strL3PlanType, Nothing, Nothing, Nothing)
+        Dim tmpdt As DataTable = ReportClass.GetReport32DT(intDefYear, TBEDate.Text, DDLAccKind.SelectedValue, IIf(DDLPlan.SelectedValue = "A" OrElse DDLPlan.SelectedValue = "B", Nothing, DDLPlan.SelectedValue), DDLOul.SelectedValue, DDLBgtDep.SelectedValue, Nothing, Nothing, strL3PlanType, Nothing)
         Dim intCnt As Integer = -1
 
         Dim PrintDate As String = "中華民國" & intDefYear & "年" & "1月1日" & "至" & intDefYear & "年" & TBEDate.Text.Split("/")(1) & "月" & TBEDate.Text.Split("/")(2) & "日"
@@ -946,7 +943,7 @@ Public Class FrmPrint02
             Case "Report32"
                 tmpDt = GetNoExchNoDataTable()
                 If bolGroupData Then
-                    strGroupField = "GroupData"
+                    strGroupField = "GroupNo"
                 Else
                     strGroupField = ""
                 End If
@@ -1334,15 +1331,22 @@ Public Class FrmPrint02
         ' Each non-empty selection is split as 'version:code'. The plan, outlay and business
         ' choices all write strPlanNo, so the last non-empty one decides the version passed
         ' on. Val gives 0 when none is set.
-        If DDLPlan.SelectedValue <> "" Then
+        ' A (全部(本年度)), B (全部(以前年度)) and the previous-year plans (bare codes) have no ':'.
+        If DDLPlan.SelectedValue.Contains(":") Then
             strPlanNo = DDLPlan.SelectedValue.Split(":")(0)
             strVisaPlanNo = DDLPlan.SelectedValue.Split(":")(1)
+        ElseIf DDLPlan.SelectedValue = "A" Then
+            strPlanNo = intDefYear
+        ElseIf DDLPlan.SelectedValue <> "B" Then
+            strVisaPlanNo = DDLPlan.SelectedValue
         End If
 
         '支出用途別(層級)
-        If DDLOul.SelectedValue <> "" Then
+        If DDLOul.SelectedValue.Contains(":") Then
             strPlanNo = DDLOul.SelectedValue.Split(":")(0)
             strOulCode = DDLOul.SelectedValue.Split(":")(1)
+        Else ' a previous-year outlay: its bare code
+            strOulCode = DDLOul.SelectedValue
         End If
 
         '科目
@@ -1355,7 +1359,7 @@ Public Class FrmPrint02
         dtRpt1 = ReportClass.GetReport33DT(TBSDate.Text, TBEDate.Text, intDefYear, DDLBgtDep.SelectedValue, DDLWorkDep.SelectedValue _
                              , Val(strPlanNo), strOulCode, strVisaPlanNo, TBAcmWordNum.Text, TBUserName.Text, TBPayName.Text _
                               , strKind, DDLAccKind.SelectedValue, TBMemo.Text, DDLBgtSource.SelectedValue, DDLAcvExchNoStatus.SelectedValue _
-                              , TBAcvExchNo.Text, Nothing, Nothing)
+                              , TBAcvExchNo.Text, TBGroupFiled.Value, "1")
 
         Dim dt As New DataTable
         Return dtRpt1
@@ -1379,15 +1383,22 @@ Public Class FrmPrint02
         Dim strOulCode As String
         Dim strKind As String
 
-        If DDLPlan.SelectedValue <> "" Then
+        ' A (全部(本年度)), B (全部(以前年度)) and the previous-year plans (bare codes) have no ':'.
+        If DDLPlan.SelectedValue.Contains(":") Then
             strPlanNo = DDLPlan.SelectedValue.Split(":")(0)
             strVisaPlanNo = DDLPlan.SelectedValue.Split(":")(1)
+        ElseIf DDLPlan.SelectedValue = "A" Then
+            strPlanNo = intDefYear
+        ElseIf DDLPlan.SelectedValue <> "B" Then
+            strVisaPlanNo = DDLPlan.SelectedValue
         End If
 
         '支出用途別(層級)
-        If DDLOul.SelectedValue <> "" Then
+        If DDLOul.SelectedValue.Contains(":") Then
             strPlanNo = DDLOul.SelectedValue.Split(":")(0)
             strOulCode = DDLOul.SelectedValue.Split(":")(1)
+        Else ' a previous-year outlay: its bare code
+            strOulCode = DDLOul.SelectedValue
         End If
 
         '科目
@@ -1400,7 +1411,7 @@ Public Class FrmPrint02
         dtRpt1 = ReportClass.GetReport34DT(TBSDate.Text, TBEDate.Text, intDefYear, DDLBgtDep.SelectedValue, DDLWorkDep.SelectedValue _
                              , Val(strPlanNo), strOulCode, strVisaPlanNo, TBAcmWordNum.Text, TBUserName.Text, TBPayName.Text _
                               , strKind, DDLAccKind.SelectedValue, TBMemo.Text, DDLBgtSource.SelectedValue, DDLAcvExchNoStatus.SelectedValue _
-                              , TBAcvExchNo.Text, DDLMoneyKind.SelectedValue, False, 0, 0, Nothing, Nothing)
+                              , TBAcvExchNo.Text, DDLMoneyKind.SelectedValue, False, 0, 0, Nothing, If(DDLPlan.SelectedValue = "B", "1", Nothing))
 
         Dim GroupCnt As Integer = 0
         Dim DataCnt As Integer = 0
@@ -1424,7 +1435,10 @@ Public Class FrmPrint02
         ' the end date.
         Dim strDateStr As String = "中華民國" & TBSDate.Text.Split("/")(0) & "年" & TBSDate.Text.Split("/")(1) & "月" & TBSDate.Text.Split("/")(2) & "日至" & TBEDate.Text.Split("/")(0) & "年" & TBEDate.Text.Split("/")(1) & "月" & TBEDate.Text.Split("/")(2) & "日止"
 
-        For intCnt = 0 To dtRpt1.Rows.Count - 1
+        ' The 用途別 rollup rows of GetReport34Sql (動支編號 Null) would be summed twice into 小計/總計.
+        For Each r As DataRow In dtRpt1.Select("動支編號 Is Null") : dtRpt1.Rows.Remove(r) : Next
+        ' Do While, not For: the rows inserted below move the end of the table.
+        Do While intCnt <= dtRpt1.Rows.Count - 1
 
             If strInitBgtNo <> dtRpt1.Rows(intCnt)("acmWorkUnitNo") & "" Then
 
@@ -1627,7 +1641,8 @@ Public Class FrmPrint02
                 End If
             End If
 
-        Next
+            intCnt = intCnt + 1
+        Loop
 
         Return dtRpt1
     End Function

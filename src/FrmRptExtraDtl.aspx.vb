@@ -979,12 +979,13 @@ Partial Class FrmRptExtraDtl
 			TB203.Text = Trim(dt.Rows(0).Item("finish_y") & "")
 			TB204.Text = Trim(dt.Rows(0).Item("finish_n") & "")
 
-			' Here bgt_y and check_y are copied as text, without the "-1" to checkbox mapping that
-			' GetSelectDT2 applies.
+			' "-1" in bgt_y (and check_y below) stands for CB2060 (CB2070), as in GetSelectDT2.
 			CB205.Checked = IIf(dt.Rows(0).Item("bgt_y") & "" <> "", True, False)
 			CB206.Checked = IIf(dt.Rows(0).Item("bgt_n") & "" <> "", True, False)
 			TB205.Text = Trim(dt.Rows(0).Item("bgt_y") & "")
 			TB206.Text = Trim(dt.Rows(0).Item("bgt_n") & "")
+			CB2060.Checked = (TB205.Text = "-1")
+			If CB2060.Checked Then CB205.Checked = False : TB205.Text = ""
 
 			TB252.Text = Trim(dt.Rows(0).Item("unfinishmemo") & "")
 
@@ -993,6 +994,8 @@ Partial Class FrmRptExtraDtl
 			CB209.Checked = IIf(dt.Rows(0).Item("subsidykind") & "" <> "", True, False)
 			TB207.Text = Trim(dt.Rows(0).Item("check_y") & "")
 			TB208.Text = Trim(dt.Rows(0).Item("check_n") & "")
+			CB2070.Checked = (TB207.Text = "-1")
+			If CB2070.Checked Then CB207.Checked = False : TB207.Text = ""
 
 			TB253.Text = Trim(dt.Rows(0).Item("memo1") & "")
 			Return "Y"

@@ -49,13 +49,13 @@ Partial Public Class FrmRptMemo
         ElseIf Me.ViewState("strWorkStatus") <> "add" AndAlso Me.ViewState("strWorkStatus") <> "edit" Then
             If DataGrid1.Items.Count > 0 Then
                 Call CheckGrid1IndexValide()
-                DataGrid1.Items(DataGrid1.SelectedIndex).Cells(0).Text = "V"
                 If intAddRptYear <> 0 Then
-                    Call MoveToCurrentData(intAddRptYear, strAddRptCode)
+                    Call MoveToCurrentData(intAddRptYear, strAddRptCode, , TBFindSql.Value, TBOrderTxt.Value)
                     intAddRptYear = 0
                 Else
                     Call GetCurrentData(CInt(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(1).Text), DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text)
                 End If
+                DataGrid1.Items(DataGrid1.SelectedIndex).Cells(0).Text = "V"
             Else
                 Call TxtClear()
             End If
@@ -220,6 +220,7 @@ Partial Public Class FrmRptMemo
                 If UpdateAddData() = "N" Then
                     Exit Sub
                 End If
+                Me.intAddRptYear = Me.intDefYear
                 Me.strAddRptCode = DDLRptName.SelectedValue
                 Call ClearGrid1Index()
             End If
@@ -337,7 +338,7 @@ Partial Public Class FrmRptMemo
         TBOrderTxt.Value = strOrder
 
         Dim objQuery As New BLLcodReportMemo
-        DataGrid1.DataSource = objQuery.GetSelectData(, , , , strOrder)
+        DataGrid1.DataSource = objQuery.GetSelectData(, , , TBFindSql.Value, strOrder)
         DataGrid1.DataBind()
     End Sub
 

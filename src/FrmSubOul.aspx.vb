@@ -19,8 +19,8 @@ Partial Class FrmSubOul
     Inherits System.Web.UI.Page
 
     Dim intDefYear As Integer
-    Shared objSelectDT As DataTable         '已選定科目DataTable
-    Shared objUnSelectDT As DataTable       '未選定科目DataTable
+    Dim objSelectDT As New DataTable        '已選定科目DataTable(每位使用者各一份，回傳時由清單重建)
+    Dim objUnSelectDT As New DataTable      '未選定科目DataTable
     Dim BindFlag As Boolean = False
     Dim intAddcodCodeVer As Integer         '新增時傳入之年度
     Dim strAddSubCatCode As String            '新增時傳入之設備代碼
@@ -35,6 +35,9 @@ Partial Class FrmSubOul
         BtnPrint.Visible = False
         '載入身分別以及狀態之預設資料
         intDefYear = CInt(Session("Default_Year"))
+        objSelectDT.Columns.Add("oulOutlayCode") : objSelectDT.Columns.Add("oulOutlayName")
+        objUnSelectDT.Columns.Add("oulOutlayCode") : objUnSelectDT.Columns.Add("oulOutlayName")
+        If IsPostBack Then SaveSelectDT() : SaveUnSelectDT()
 
         '第一次顯示出網頁時
         If Not (IsPostBack) Then
@@ -399,6 +402,7 @@ Partial Class FrmSubOul
             Else
                 Me.ViewState("strWorkStatus") = "edit"
                 Call BtnAddStatus()
+                TBcodCodeVer.Enabled = False : TBSubCatCode.Enabled = False     '年度、類別代碼為更新條件，修改時不可變更
             End If
         Else
             WebMsgFun.Show("請點選一筆資料。")
@@ -490,7 +494,7 @@ Partial Class FrmSubOul
             objOulDT = MsDbFun.GetDbTable(strSQL, Nothing, objConn, Nothing)
 
             '有資料時
-            If objSubCatDT.Rows.Count > 0 AndAlso objOulDT.Rows.Count > 0 Then
+            If objSubCatDT.Rows.Count > 0 OrElse objOulDT.Rows.Count > 0 Then
                 strResult = "本年度獎補助類別資料已存在，無法匯入資料。"
             Else
                 strSQL = "  Delete From codSubsidyCatName Where codCodeVer=" & intDefYear & " ;" & vbNewLine
@@ -627,7 +631,7 @@ Partial Class FrmSubOul
         Me.TBOrderTxt.Value = strOrderExp      '將新排序順序置於hidden欄位
         Dim objBLL As New BLLSubsidy
         '顯示出排序後資料
-        DataGrid1.DataSource = objBLL.GetSelectData(0, , , , strOrderExp)
+        Call BindGrid1Data()                   '依本年度及搜尋條件重新排序
         DataGrid1.DataBind()
 
     End Sub

@@ -43,7 +43,8 @@ Partial Public Class ReportClass
                                                , Optional ByVal TmpTableName As String = Nothing _
                                                , Optional ByVal parBMoney As Double = 0 _
                                                , Optional ByVal parEMoney As Double = 0 _
-                                               , Optional ByRef Conn As SqlConnection = Nothing) As String
+                                               , Optional ByRef Conn As SqlConnection = Nothing _
+                                               , Optional ByVal parAcmBgtKind As String = Nothing) As String
         ' Runs the report 34 query and stores the result in a new table. It returns the new
         ' table's name, or Nothing if anything fails. Callers must check for Nothing before
         ' they use or drop the table.
@@ -53,7 +54,7 @@ Partial Public Class ReportClass
 
         With Cmd
             .CommandType = CommandType.Text
-            .Connection = DbAccess.NewConn(Nothing, Nothing)
+            .Connection = If(Conn, DbAccess.NewConn(Nothing, Nothing))
             ' Every @ placeholder that the SQL builders write needs a parameter here. Each
             ' condition below therefore matches the condition that adds the same filter in the
             ' builder. A placeholder with no parameter makes the query fail, and the method
@@ -83,6 +84,7 @@ Partial Public Class ReportClass
                 If parAcvAccKind <> Nothing Then .Add(New SqlParameter("@parAcvAccKind", parAcvAccKind))
                 If parAcvMemo <> Nothing Then .Add(New SqlParameter("@parAcvMemo", "%" & parAcvMemo & "%"))
                 If parAcvBgtSourceCode <> Nothing Then .Add(New SqlParameter("@parAcvBgtSourceCode", parAcvBgtSourceCode))
+                If parAcmBgtKind <> Nothing Then .Add(New SqlParameter("@parAcmBgtKind", parAcmBgtKind))
             End With
         End With
 
@@ -90,7 +92,7 @@ Partial Public Class ReportClass
                                                                 , parOulYear, parOulCode, parPlanCode _
                                                                 , parAcmWordNum, parWorkUserName _
                                                                 , parAcpPayName, parBizCode _
-                                                                , parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, parMoneyKind, parGroupFlag, parBMoney, parEMoney, Nothing)
+                                                                , parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, parMoneyKind, parGroupFlag, parBMoney, parEMoney, parAcmBgtKind)
         ' UNION pairs columns by position and removes duplicate rows. GetTotalVisa1Sql must
         ' therefore return the same columns, in the same order, as the base SQL.
         Sqlstr &= " Union "
@@ -98,7 +100,7 @@ Partial Public Class ReportClass
                                                                 , parOulYear, parOulCode, parPlanCode _
                                                                 , parAcmWordNum, parWorkUserName _
                                                                 , parAcpPayName, parBizCode _
-                                                                , parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, parMoneyKind, parGroupFlag, parBMoney, parEMoney, Nothing)
+                                                                , parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, parMoneyKind, parGroupFlag, parBMoney, parEMoney, parAcmBgtKind)
         Dim strNowTime As String
         ' The suffix runs from the fraction of a second up to the year. That is 20 characters:
         ' "_" plus 7+2+2+2+2+4 digits. The fastest-changing digits come first, so two calls in
@@ -333,8 +335,6 @@ Partial Public Class ReportClass
             Sqlstr &= ") " & vbCrLf
             Sqlstr &= " ) " & vbCrLf
         End If
-        ' Rows are ordered by plan code, then outlay code, voucher number and acmNo1.
-        Sqlstr &= " Order By   acvPlanCode, acvOutlayCode, 動支編號, acmNo1  "
         Return Sqlstr
     End Function
 

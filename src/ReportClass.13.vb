@@ -430,10 +430,6 @@ Partial Public Class ReportClass
             strTmp = strTmp & " ) " & vbCrLf
         End If
 
-        ' TOP 100 PERCENT in this select lets the ORDER BY stay when the text is nested as a
-        ' derived table.
-        strTmp = strTmp & " Order By   acvPlanCode, acvOutlayCode, 動支編號, acmNo1  "
-
         Return strTmp
 
     End Function

@@ -40,12 +40,13 @@ Partial Public Class ReportClass
         Else
             staCn = parCn
         End If
+        If staCn.State = ConnectionState.Closed Then staCn.Open()
 
         ' The temporary table must exist before the query runs. Its returned name is passed
         ' into the SQL builder and later to the cleanup step.
         Dim bPayDetailName As String = CreateReprt34TmpDT(parBDate, parEDate, parAcmYear, parBgtDepCode, parWorkDepCode, parOulYear, parOulCode, parPlanCode, parAcmWordNum, parWorkUserName, parAcpPayName,
                                                       parBizCode, parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, parMoneyKind, parGroupFlag,
-                                                      "##TJ", parBMoney, parEMoney, staCn)
+                                                      "##TJ", parBMoney, parEMoney, staCn, parAcmBgtKind)
 
         Dim WorkDt As DataTable
         Dim staCmdTmp As New SqlCommand
@@ -95,6 +96,7 @@ Partial Public Class ReportClass
             ' Runs on success and on failure, so the temporary table is dropped even when the
             ' query throws.
             DelPayDetailTmpDT(bPayDetailName, staCn)
+            If parCn Is Nothing Then staCn.Close()
         End Try
 
     End Function

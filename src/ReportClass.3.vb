@@ -202,6 +202,7 @@ Partial Public Class ReportClass
 
                     dblMyPay1 = 0
                     dblMyRealPay1 = 0
+                    dblMyTempPay1 = 0
                     dblMyKeep1 = 0
                     dblMyAll1 = 0
                     dblMyReturn1 = 0

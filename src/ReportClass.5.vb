@@ -61,11 +61,13 @@ Partial Public Class ReportClass
         strSql &= "       Left Join codPlanCode PGN On PGN.codCodeVer = IsNull(PVG.acvOutlayYear, PV.acvOutlayYear) And IsNull( PVG.acvPlanCode, PV.acvPlanCode)  Like PGN.plnPlanCode +'%' And PGN.plnLevel=4 " & vbCrLf
         strSql &= "       Left Join codOutlayCode PGO On PGO.codCodeVer = IsNull(PVG.acvOutlayYear, PV.acvOutlayYear) And IsNull(PVG.acvOutlayCode, PV.acvOutlayCode)  Like  PGO.oulOutlayCode +'%' And PGO.oulLevel=1" & vbCrLf
         strSql &= "   Where (PV.acmYear = @parAcmYear) And (ISNULL(PVG.acmYear, 0) > 0)"
-        If parPlanCode <> Nothing Then
-            strSql &= " And  (PN.plnPlanCode Like @parPlanCode And PV.acvPlanCode Like @parPlanCode ) Or  (PGN.plnPlanCode Like @parPlanCode And PVG.acvPlanCode Like @parPlanCode ) "
+        If parPlanCode = "A" OrElse parPlanCode = "B" Then ' 全部(本年度) / 全部(以前年度): budget kind 0 / 1, as Report32 maps them
+            strSql &= " And IsNull(M.acmBgtKind,'0') = @parAcmBgtKind "
+        ElseIf parPlanCode <> Nothing Then
+            strSql &= " And ( (PN.plnPlanCode Like @parPlanCode And PV.acvPlanCode Like @parPlanCode ) Or  (PGN.plnPlanCode Like @parPlanCode And PVG.acvPlanCode Like @parPlanCode ) ) "
         End If
         If parOulCode <> Nothing Then
-            strSql &= " And  ( O.oulOutlayCode Like @parOulCode Or PGO.oulOutlayName Like @parOulCode ) "
+            strSql &= " And  ( O.oulOutlayCode Like @parOulCode Or PGO.oulOutlayCode Like @parOulCode ) "
         End If
         If parBgtDepCode <> Nothing Then
             strSql &= " And IsNull(P.acpBgtUnitNo, P.acpMarkUnitNo) =@parBgtDepCode "
@@ -126,6 +128,9 @@ Partial Public Class ReportClass
                         End If
                         .Add(New SqlParameter("@parPlanCode", VarChar))
                         dbCmp.Parameters("@parPlanCode").Value = tmpPlanCode & "%"
+                    End If
+                    If parPlanCode = "A" OrElse parPlanCode = "B" Then
+                        .Add(New SqlParameter("@parAcmBgtKind", VarChar)).Value = IIf(parPlanCode = "A", "0", "1")
                     End If
                     If parOulCode <> Nothing Then
                         Dim tmpOulYear, tmpOulCode As String
@@ -331,10 +336,10 @@ Partial Public Class ReportClass
         strSql &= "       Left Join codOutlayCode PGO On PGO.codCodeVer = PVG.acvOutlayYear And PVG.acvOutlayCode  Like  PGO.oulOutlayCode +'%' And PGO.oulLevel=1" & vbCrLf
         strSql &= "   Where (PV.acmYear = @parAcmYear) And (ISNULL(PVG.acmYear, 0) > 0)"
         If parPlanCode <> Nothing Then
-            strSql &= " And  (PN.plnPlanCode Like @parPlanCode And PV.acvPlanCode Like @parPlanCode ) Or  (PGN.plnPlanCode Like @parPlanCode And PVG.acvPlanCode Like @parPlanCode ) "
+            strSql &= " And ( (PN.plnPlanCode Like @parPlanCode And PV.acvPlanCode Like @parPlanCode ) Or  (PGN.plnPlanCode Like @parPlanCode And PVG.acvPlanCode Like @parPlanCode ) ) "
         End If
         If parOulCode <> Nothing Then
-            strSql &= " And  ( O.oulOutlayCode Like @parOulCode Or PGO.oulOutlayName Like @parOulCode ) "
+            strSql &= " And  ( O.oulOutlayCode Like @parOulCode Or PGO.oulOutlayCode Like @parOulCode ) "
         End If
         If parBgtDepCode <> Nothing Then
             strSql &= " And IsNull(P.acpBgtUnitNo, P.acpMarkUnitNo) =@parBgtDepCode "

@@ -212,7 +212,7 @@ Partial Public Class ReportClass
             GetReport32BaseSql &= " And  IsNull(PV1.acvOutlayCode , PV.acvOutlayCode) Like @parOulCode  "
         End If
         If parBgtDepCode <> Nothing Then
-            GetReport32BaseSql &= " And IsNull( P1.acpMarkUnitNo, P.acpBgtUnitNo) =@parBgtDepCode "
+            GetReport32BaseSql &= " And IsNull(P.acpBgtUnitNo, P.acpMarkUnitNo) =@parBgtDepCode "
         End If
 
     End Function

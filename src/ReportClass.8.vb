@@ -182,7 +182,6 @@ Partial Public Class ReportClass
                     End If
 
                     TmpDT2.Rows.Add(NewDR)
-                    tmpPlan = nText
                     tmpFiel3 = MyVal
                     ' Reset the plan accumulators so the next plan's subtotal starts from zero.
                     V2Money = 0
@@ -192,8 +191,6 @@ Partial Public Class ReportClass
                     SumMoney = 0
 
                 End If
-
-                tmpOutlay = DT.DefaultView(i)("acvOutlayYear")
 
                 ' A change of budget year emits a year-total row after the plan subtotal above.
                 ' Its label takes the year of the previous row, because the current row already
@@ -234,6 +231,7 @@ Partial Public Class ReportClass
                     ' row is written for it.
                     BgtYear = Val(DT.DefaultView(i)("acmBgtYear") & "")
                 End If
+                tmpOutlay = DT.DefaultView(i)("acvOutlayYear")
 
                 NewDR = TmpDT2.NewRow()
                 RecordNo += 1

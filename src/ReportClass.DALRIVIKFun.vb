@@ -541,6 +541,7 @@ Partial Public Class ReportClass
         ' the cleanup must use this same connection. ##TG is built with parBDate and parEDate;
         ' ##TT is built with no start date, for the year-to-date sums.
         Dim aMyConn As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
+        aMyConn.Open()
         Dim aTempPayDT As String = CreatePayDetailTmpDT1(parEDate, parAcmYear, parBDate, parBgtDepCode, parWorkDepCode, parOulYear, parOulCode, parPlanCode, parAcmWordNum, parWorkUserName, parAcpPayName, parBizCode, parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, Nothing, "##TG", parPassFlag, aMyConn)
         Dim aTempPayDT1 As String = CreatePayDetailTmpDT1(parEDate, parAcmYear, Nothing, parBgtDepCode, parWorkDepCode, parOulYear, parOulCode, parPlanCode, parAcmWordNum, parWorkUserName, parAcpPayName, parBizCode, parAcvAccKind, parAcvMemo, parAcvBgtSourceCode, parExchNoFlag, parAcvExchNo, Nothing, "##TT", parPassFlag, aMyConn)
 

@@ -82,6 +82,8 @@ Partial Public Class ReportClass
         End With
 
         dblMyTotalPay = 0
+        dblMyTotalRealPay = 0
+        dblMyTotalTempPay = 0
         dblMyTotalKeep = 0
         dblMyTotalAll = 0
         dblMyTotalReturn = 0
@@ -180,7 +182,7 @@ Partial Public Class ReportClass
             ' Format(Val(year), "00#") pads to three digits, so 98 gives "098zzzzzzzzzz". The
             ' trailing z's sort the total after every DataNo with the same three-digit prefix when
             ' compared as text.
-            myRow("DataNo") = IIf(parOulYear = parAcmYear, "000", Format(Val(parOulYear & ""), "00#")) & "zzzzzzzzzz"
+            myRow("DataNo") = IIf(dt_sort.DefaultView(dt_sort.DefaultView.Count - 1)("acvOutlayYear") = parAcmYear, "000", Format(Val(dt_sort.DefaultView(dt_sort.DefaultView.Count - 1)("acvOutlayYear") & ""), "00#")) & "zzzzzzzzzz"
             If myDT.Rows.Count > 0 Then
                 ' Total rows copy the DataDate of the first row so every row carries the same
                 ' heading. Only an empty table falls back to 中華民國 plus the working year converted

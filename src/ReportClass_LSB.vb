@@ -240,6 +240,7 @@ Partial Public Class ReportClass
         sqlTxt &= "  Where 1=1 " & vbCrLf
 
         sqlTxt &= " And IsNull(P1.acpPassFlag, '0')='1' "
+        If parAcmYear > 0 Then sqlTxt &= " And PV1.acmYear=@parAcmYear " & vbCrLf
 
         If parOulYear > 0 Then
             sqlTxt &= " And  ISNULL(PV1.acvOutlayYear,PV.acvOutlayYear) = @parOulYear  " & vbCrLf

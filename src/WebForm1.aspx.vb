@@ -510,10 +510,10 @@ Public Class WebForm1
         End If
         ccSql = ccSql & " From (actPay P Join actPayVisa PV On P.acmYear =@parAcmYear And PV.acmYear= @parAcmYear " & vbCrLf
         ccSql = ccSql & " And P.acmYear =PV.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) " & vbCrLf
-        ccSql = ccSql & " And P.acpPayNo=PV.acpPayNo And P.acpPayNo=PV.acpPayNo) " & vbCrLf
+        ccSql = ccSql & " And P.acpPayNo=PV.acpPayNo And P.acpPayYear=PV.acpPayYear) " & vbCrLf
         ccSql = ccSql & " Left Join ( actPay1 P1 Join actPayVisa1 PV1 On P1.acmYear =@parAcmYear And PV1.acmYear = @parAcmYear " & vbCrLf
         ccSql = ccSql & "             And P1.acmYear =PV1.acmYear And P1.acmNo=IsNull(PV1.acmNoPrv, PV1.acmNo) And P1.acpPayNo=PV1.acpPayNo " & vbCrLf
-        ccSql = ccSql & "             And P1.acpPayNo1=PV1.acpPayNo1 ) " & vbCrLf
+        ccSql = ccSql & "             And P1.acpPayNo1=PV1.acpPayNo1 And P1.acpPayYear=PV1.acpPayYear ) " & vbCrLf
         ccSql = ccSql & " On PV1.acmYear =PV.acmYear And PV1.acmNo=PV.acmNo And PV1.acvNo =PV.acvNo " & vbCrLf
         ccSql = ccSql & "    And PV1.acmNo1=PV.acmNo1 And PV1.acvNo1=PV.acvNo1 " & vbCrLf
         ccSql = ccSql & "    And PV1.acmNo2=PV.acmNo2 And PV1.acvNo2=PV.acvNo2 " & vbCrLf
@@ -544,6 +544,14 @@ Public Class WebForm1
         ElseIf DDLRptName.SelectedValue = "7" Then
             ccSql = ccSql & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like '04%'  "
         End If
+        ' The date range is the pay date (the split payment's when there is one); plan, outlay and
+        ' work unit narrow the list as they do in LoadDataSet.
+        Dim ccPayDate As String = " IsNull(LTRIM(IsNull(P1.acpPayYear1, P1.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1.acpPayDay),2), LTRIM(P.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P.acpPayDay),2)) "
+        If TBBDate.Text <> Nothing Then ccSql = ccSql & " And " & ccPayDate & ">=@SDate "
+        If TBEDate.Text <> Nothing Then ccSql = ccSql & " And " & ccPayDate & "<=@EDate "
+        If DDLPlanName.SelectedValue <> Nothing Then ccSql = ccSql & " And IsNull(PV1.acvPlanCode, PV.acvPlanCode) Like @parPlanCode "
+        If DDLOul.SelectedValue <> Nothing Then ccSql = ccSql & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like @parOulCode "
+        If DDLWorkDepName.SelectedValue <> Nothing Then ccSql = ccSql & " And IsNull(M.acmWorkUnitNo,'') = @parAcmWorkDepCode "
         If DDLRptName.SelectedValue = "6" AndAlso DDLStatus.SelectedValue <> "" Then
             ccSql = ccSql & " And  ( Case When  " & vbCrLf
             ccSql = ccSql & "                  (IsNull(gov_y,'')='' And IsNull(gov_n,'')='')  " & vbCrLf

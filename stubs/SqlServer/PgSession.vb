@@ -41,6 +41,9 @@ Friend Class PgSession
     Private ReadOnly conn As NpgsqlConnection
     Private tx As NpgsqlTransaction
     Private ReadOnly globalTemps As New List(Of String)
+    ' The session that made each ## table now there: a session ending drops only its own, not a
+    ' table of the same name that another session made after dropping this one's.
+    Private Shared ReadOnly globalOwners As New Dictionary(Of String, PgSession)
 
     Sub New()
         conn = New NpgsqlConnection(Program.SessionConnString)
@@ -80,6 +83,9 @@ Friend Class PgSession
         If Not results.Any(Function(x) x.ErrNo = 2714) Then
             For Each g In Translator.CreatedGlobalTemps(tsql)
                 If Not globalTemps.Contains(g) Then globalTemps.Add(g)
+                SyncLock globalOwners
+                    globalOwners(g) = Me
+                End SyncLock
             Next
         End If
         Log(tsql, stmts, results)
@@ -126,6 +132,10 @@ Friend Class PgSession
                            asText.Add(CInt(m.Groups(1).Value) - 1) Then Continue Do ' e.g. "@p IS NULL": retry it as text
                         r.ErrMsg = pe.MessageText : r.ErrNo = ErrorNumber(pe.SqlState)
                         r.ErrContinues = pe.SqlState.StartsWith("23") ' constraint violations end the statement only
+                        If pe.ConstraintName = "tsql_datetime_check" Then
+                            r.ErrNo = 242 : r.ErrContinues = False
+                            r.ErrMsg = "The conversion of a varchar data type to a datetime data type resulted in an out-of-range value."
+                        End If
                     End If
                     Return r
                 End Try
@@ -263,6 +273,11 @@ Friend Class PgSession
 
     Private Sub DropGlobalTemps()
         For Each g In globalTemps
+            SyncLock globalOwners
+                Dim owner As PgSession = Nothing
+                If Not globalOwners.TryGetValue(g, owner) OrElse owner IsNot Me Then Continue For
+                globalOwners.Remove(g)
+            End SyncLock
             Try
                 Using cmd As New NpgsqlCommand("DROP TABLE IF EXISTS " & g, conn, tx)
                     cmd.ExecuteNonQuery()

@@ -460,7 +460,8 @@ Public NotInheritable Class Translator
             Case "decimal", "numeric", "dec" : Return If(args = "", "numeric(18,0)", "numeric(" & args & ")")
             Case "float" : Return If(args <> "" AndAlso Val(args) <= 24, "real", "double precision")
             Case "real" : Return "real"
-            Case "datetime", "smalldatetime", "datetime2" : Return "timestamp"
+            Case "datetime" : Return "tsql_datetime"
+            Case "smalldatetime", "datetime2" : Return "timestamp"
             Case "date" : Return "date"
             Case "time" : Return "time"
             Case "bit" : Return "boolean"

@@ -49,6 +49,12 @@ BEGIN
     END LOOP;
 END $$;
 
+-- datetime holds 1753-01-01 .. 9999-12-31; SQL Server refuses a value outside (error 242), which
+-- a plain timestamp would store.
+DO $$ BEGIN
+    CREATE DOMAIN tsql_datetime AS timestamp CHECK (VALUE >= '1753-01-01');
+EXCEPTION WHEN duplicate_object THEN NULL; END $$;
+
 -- CONVERT(varchar, x [, style]) and the implicit number/date -> string conversion of LTRIM(x),
 -- LEN(x), LEFT/RIGHT(x, n).
 CREATE OR REPLACE FUNCTION tsql_text(x text, style int DEFAULT 0) RETURNS text

@@ -69,7 +69,7 @@ Public Class SiteClient
         Dim m = Regex.Match(Html, "<input[^>]*id=""" & Regex.Escape(id) & """[^>]*>", RegexOptions.IgnoreCase)
         If m.Success Then Return WebUtility.HtmlDecode(Attr(m.Value, "value"))
         m = Regex.Match(Html, "<textarea[^>]*id=""" & Regex.Escape(id) & """[^>]*>([^<]*)</textarea>", RegexOptions.IgnoreCase)
-        If m.Success Then Return WebUtility.HtmlDecode(m.Groups(1).Value).TrimStart(ChrW(10))
+        If m.Success Then Return Regex.Replace(WebUtility.HtmlDecode(m.Groups(1).Value), "^\r?\n", "")
         m = Regex.Match(Html, "<select[^>]*id=""" & Regex.Escape(id) & """[^>]*>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If m.Success Then
             Dim s = Regex.Match(m.Groups(1).Value, "<option[^>]*selected[^>]*>", RegexOptions.IgnoreCase)
@@ -105,7 +105,7 @@ Public Class SiteClient
             list.Add(New KeyValuePair(Of String, String)(name, WebUtility.HtmlDecode(If(v, ""))))
         Next
         For Each m As Match In Regex.Matches(Html, "<textarea[^>]*name=""([^""]*)""[^>]*>([^<]*)</textarea>", RegexOptions.IgnoreCase)
-            list.Add(New KeyValuePair(Of String, String)(m.Groups(1).Value, WebUtility.HtmlDecode(m.Groups(2).Value).TrimStart(ChrW(10))))
+            list.Add(New KeyValuePair(Of String, String)(m.Groups(1).Value, Regex.Replace(WebUtility.HtmlDecode(m.Groups(2).Value), "^\r?\n", "")))
         Next
         For Each m As Match In Regex.Matches(Html, "<select([^>]*)>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim name = Attr(m.Groups(1).Value, "name")
