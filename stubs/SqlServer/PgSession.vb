@@ -74,8 +74,14 @@ Friend Class PgSession
             Log(tsql, Nothing, results)
             Return results
         End Try
+        Dim written = Translator.WrittenNames(tsql)
         For Each sql In stmts
             Dim r = RunOne(sql, pars)
+            If r.Cols IsNot Nothing Then
+                For Each c In r.Cols
+                    If c.Name = c.Name.ToLowerInvariant() AndAlso written.ContainsKey(c.Name) Then c.Name = written(c.Name)
+                Next
+            End If
             results.Add(r)
             If r.ErrMsg IsNot Nothing AndAlso Not r.ErrContinues Then Exit For
         Next

@@ -86,6 +86,17 @@ Public NotInheritable Class Translator
         Return r
     End Function
 
+    ' The names in a T-SQL text as written, by their lower-case form. PostgreSQL gives back in
+    ' lower case the column names a query takes from a derived table or SELECT *, where SQL Server
+    ' keeps the case the query wrote.
+    Public Shared Function WrittenNames(tsql As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For Each x In Tokenize(tsql)
+            If (x.Kind = TK.Word OrElse x.Kind = TK.Name) AndAlso Not d.ContainsKey(x.Text.ToLowerInvariant()) Then d(x.Text.ToLowerInvariant()) = x.Text
+        Next
+        Return d
+    End Function
+
     ' ---------------------------------------------------------------- tokens
 
     Private Shared Function IsWordStart(c As Char) As Boolean

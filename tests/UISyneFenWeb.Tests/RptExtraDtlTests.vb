@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Text.RegularExpressions
 
 ' FrmRptExtraDtl (report-6 and report-7 extra details of one record) and the BLLReport6/7 update
@@ -123,12 +122,11 @@ Public Class RptExtraDtlTests
 
     <Fact>
     Public Sub PublicUpdateCallsRewriteAndMoveRows()
-        Dim site = Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "src", "bin", "UISyneFenWeb.dll"))
         Dim zeros = " 0, 0, 0, 0, 0, 0, 0, 0, 0"
         TestDb.Exec("Insert Into Report6 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acmMemo) Values (106, 1001, 3," & zeros & ", 'old')")
         TestDb.Exec("Insert Into Report7 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acmMemo) Values (106, 1011, 3," & zeros & ", 'old')")
-        Dim b6 As Object = Activator.CreateInstance(site.GetType("UI.SyneFen.Web.BLLReport6"))
-        Dim b7 As Object = Activator.CreateInstance(site.GetType("UI.SyneFen.Web.BLLReport7"))
+        Dim b6 As New UI.SyneFen.Web.BLLReport6
+        Dim b7 As New UI.SyneFen.Web.BLLReport7
 
         Assert.Equal("Y", b6.UpdateData(106, 1001, 3, 0, 0, 0, 0, 0, 0, 0, 0, 0, parAcmMemo:="T10 改", parV2Money:=500.0, parContractDate:="2017/05/01", parGov_y:="V"))
         Assert.Equal("Y", b7.UpdateData(106, 1011, 3, 0, 0, 0, 0, 0, 0, 0, 0, 0, parAcmMemo:="T10 改", parBgt_y:="-1", parMarkdate:="2017/06/01"))

@@ -126,15 +126,13 @@ Public Class SubOulTests
         Assert.Equal(3, CInt(TestDb.Scalar("Select Count(*) From codSubsidyOutlay Where codCodeVer = 104")))
     End Sub
 
-    ' BLLSubOul.UpdateData and GetSelectData have no caller in the site; they are called here
-    ' straight from the site's assembly.
+    ' BLLSubOul.UpdateData and GetSelectData have no caller in the site.
     <Fact>
     Public Sub PublicSubOulCallsWork()
         Seed(103)
         TestDb.Exec("Insert Into codSubsidyCatName Values (103, 'T9A', N'T9 甲', 1)")
         TestDb.Exec("Insert Into codSubsidyOutlay Values (103, 'T9A', '5101'), (103, 'T9A', '5102')")
-        Dim site = Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "src", "bin", "UISyneFenWeb.dll"))
-        Dim bll As Object = Activator.CreateInstance(site.GetType("UI.SyneFen.Web.BLLSubOul"))
+        Dim bll As New UI.SyneFen.Web.BLLSubOul
 
         Assert.Equal("Y", bll.UpdateData(103, "T9A", "5101"))
         Assert.Equal({"5101", "5102"}, Links(103, "T9A"))
