@@ -1,28 +1,13 @@
 ''' <summary>
-''' Runs the commands of this library. A connection the caller passes is used as it is and left
-''' as it was found (SqlDataAdapter opens a closed one only for the fill); without one, a new
-''' connection from ToolsFun.MsDbFun.NewConn is used and closed again.
+''' Runs the commands of this library through ToolsFun.MsDbFun: a connection the caller passes is
+''' left as it was found; without one, a new connection is used and closed again.
 ''' </summary>
 Friend Module DbRun
 
     Friend Function RunTable(ByVal sql As String, ByVal params As List(Of SqlParameter), _
                              Optional ByVal cn As SqlConnection = Nothing, _
                              Optional ByVal trans As SqlTransaction = Nothing) As DataTable
-        Dim own As Boolean = cn Is Nothing
-        If own Then cn = ToolsFun.MsDbFun.NewConn()
-        Try
-            Using cmd As New SqlCommand(sql, cn, trans)
-                If params IsNot Nothing Then cmd.Parameters.AddRange(params.ToArray())
-                Dim dt As New DataTable
-                Using da As New SqlDataAdapter(cmd)
-                    da.Fill(dt)
-                End Using
-                cmd.Parameters.Clear()
-                Return dt
-            End Using
-        Finally
-            If own Then cn.Dispose()
-        End Try
+        Return ToolsFun.MsDbFun.GetDbTable(sql, params, cn, trans)
     End Function
 
     ''' <summary>A parameter with its SQL type; Nothing or "" goes as NULL.</summary>
