@@ -556,3 +556,13 @@ GO
 IF NOT EXISTS (SELECT * FROM sysMenu WHERE PK_MnuNo = 132)
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES (132, N'經費報告表明細及併號(舊版)', 'WebForm1.aspx', '')
 GO
+-- Pages that read no MenuID, listed so that the start page links to them.
+IF NOT EXISTS (SELECT * FROM sysMenu WHERE PK_MnuNo = 141)
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES (141, N'資料鎖定日期', 'FrmLockData.aspx', '')
+GO
+IF NOT EXISTS (SELECT * FROM sysMenu WHERE PK_MnuNo = 142)
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES (142, N'報表附註說明維護', 'FrmRptMemo.aspx', '')
+GO
+IF NOT EXISTS (SELECT * FROM sysMenu WHERE PK_MnuNo = 143)
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES (143, N'獎補助類別與用途別設定', 'FrmSubOul.aspx', '')
+GO

@@ -43,7 +43,7 @@ up() {
     "$ROOT/host/nginx.conf" >"$RUN/nginx.conf"
   nginx -c "$RUN/nginx.conf" -p "$RUN"
   for _ in $(seq 1 120); do
-    curl -s -o /dev/null -m 30 "http://127.0.0.1:$WEBPORT/Default.aspx" && break
+    curl -sf -o /dev/null -m 30 "http://127.0.0.1:$WEBPORT/Default.aspx" && break
     sleep 1
   done
   echo "Site: http://127.0.0.1:$WEBPORT/Default.aspx"

@@ -58,7 +58,11 @@
                 <asp:BoundColumn DataField="DefFlag" HeaderText="未完成（1＝是）" />
                 <asp:BoundColumn DataField="PlanName" HeaderText="計畫" />
                 <asp:BoundColumn DataField="OulName" HeaderText="用途別" />
-                <asp:BoundColumn DataField="acmPayName" HeaderText="受款人" />
+                <asp:TemplateColumn HeaderText="受款人">
+                    <ItemTemplate>
+                        <asp:HyperLink runat="server" Target="_blank" Text='<%# Eval("acmPayName", "{0}").Trim() == "" ? "修改" : Eval("acmPayName", "{0}") %>' NavigateUrl='<%# "FrmEditPayName.aspx?acmyear=" + Eval("acmYear") + "&acmno=" + Eval("acmNo") + "&acmnoprv=" + int.Parse("0" + Eval("acmNoPrv")) + "&acmno1=" + Eval("acmNo1") + "&acmno2=" + Eval("acmNo2") + "&acppayyear=" + Eval("acpPayYear") + "&acppayno=" + Eval("acpPayNo") + "&acppayno1=" + Eval("acpPayNo1") %>' />
+                    </ItemTemplate>
+                </asp:TemplateColumn>
                 <asp:BoundColumn DataField="acmWordNum" HeaderText="收支編號" />
                 <asp:TemplateColumn HeaderText="併號">
                     <ItemTemplate>

@@ -107,6 +107,12 @@ Public Class ListRptDtlTests
             Dim all = Query(c, Form("CBShowType", "on", "TBBDate", "", "TBEDate", ""))
             Assert.Equal({"T11001 甲公司 X1", "T11002 乙公司 X2", "T11004 丁公司 Y004", "T11004 戊公司 Y005"},
                          all.Select(Function(r) r(6) & " " & r(5) & " " & r(8)).OrderBy(Function(s) s))
+            ' The payee opens FrmEditPayName on its row: T11004's pay of pay year 108, split.
+            Dim link = Regex.Match(c.Html, "<a[^>]*href=""([^""]*)""[^>]*>戊公司</a>").Groups(1).Value
+            Dim edit As New SiteClient
+            edit.GetPage(System.Net.WebUtility.HtmlDecode(link))
+            Assert.Equal("轉正階段", edit.Value("Label1"))
+            Assert.Equal("戊公司", edit.Value("TBPayName"))
             Assert.Equal("T11001,T11004", Words(Query(c, Form("TBBDate", "107/01/01", "TBEDate", "107/06/30"))))
             Assert.Equal("T11002", Words(Query(c, Form("TBEDate", "107/12/31", "DDLWorkDepName", "T11B"))))
 
