@@ -434,7 +434,7 @@ Public Class BLLReport7
             paras.Add(myPara)
         End If
 
-        If parAcmNo1 > -10 Then
+        If parAcmNo1 > -1 Then
             myPara = New SqlClient.SqlParameter("@parAcmNo1", SqlDbType.SmallInt, 0)
             myPara.Value = parAcmNo1
             paras.Add(myPara)
