@@ -35,12 +35,12 @@ Public Class BLLSubOul
         parameter(0).Value = IIf(parCodCodeVer > 0, parCodCodeVer, SqlTypes.SqlInt16.Null)
         parameter(1).Value = IIf(parSubCatCode <> Nothing, parSubCatCode, DBNull.Value)
         parameter(2).Value = IIf(parOutlayCode <> Nothing, parOutlayCode, DBNull.Value)
-        ' The old-key values use the raw arguments, unlike the new values above. They are not
-        ' mapped to NULL, and they match the new values, so the row is located by the same key it
+        ' The old-key values take the same mapped values as the new values above. They are
+        ' mapped to NULL the same way, and they match the new values, so the row is located by the same key it
         ' is written with.
-        parameter(3).Value = parCodCodeVer
-        parameter(4).Value = parSubCatCode
-        parameter(5).Value = parOutlayCode
+        parameter(3).Value = parameter(0).Value
+        parameter(4).Value = parameter(1).Value
+        parameter(5).Value = parameter(2).Value
 
 
         Dim cnTmp As SqlClient.SqlConnection
