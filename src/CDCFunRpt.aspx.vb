@@ -221,6 +221,7 @@ Partial Public Class ReportClass
                         myNewDS.Rows.Add(aNewRow)
                         MySum02 = 0
                         MySum42 = 0
+                        MySum54 = 0
                         MySum53 = 0
                         MySum59 = 0
                     End If
@@ -425,7 +426,7 @@ Partial Public Class ReportClass
                     aNewRow("ContractEDate") = ""
                     aNewRow("ColorVal") = 15
                     aNewRow("acvPlanCode") = ""
-                    aNewRow("PlanName") = "預算總數 " & Format(TmpBudget1 / 1000, "#,0") & "千元"
+                    aNewRow("PlanName") = "預算總數 " & Format(MyTotalBudgetVal / 1000, "#,0") & "千元"
                     aNewRow("AcpPayMoney") = MySum52
                     aNewRow("VisaMoney") = dblMyTotalTempPay
                     aNewRow("ReserveMoney") = MySum55
