@@ -91,6 +91,8 @@ Public Class FrmEditPayName
             End If
             Return strValue
         Catch ex As Exception
+            Label2.Text = ex.Message
+            BtnSave.Enabled = False
             Return ""
         End Try
     End Function
