@@ -34,7 +34,6 @@ Partial Class FrmPrint1
                 WebMsgFun.Show("您沒有權限進入此單元。")
                 Response.End()
             Else
-                If Not IsPostBack Then
                     strModeArray = Split(dtModMenu("mnuMode") & "", "&")
                     intLen = UBound(strModeArray)
                     For i = 0 To intLen
@@ -45,7 +44,6 @@ Partial Class FrmPrint1
                                 strRptFlag = Split(strModeArray(i), "=")(1) & ""
                         End Select
                     Next
-                End If
             End If
         Else
             WebMsgFun.Show("您沒有權限進入此單元。")
