@@ -491,8 +491,11 @@ Partial Class FrmRptExtraDtl
 				' written by a bulk apply, before the exact row is rewritten.
 				objRpt6.DeleteData(intAcmYear, intAcmNo, intAcmNoPrv, intAcvNo, 0, 0, 0, 0, 0, 0, 0, 0, 0, objCmd, objConn, tran)
 
-				' Then removes the row carrying this record's keys exactly as received.
-				objRpt6.DeleteData(intAcmYear, intAcmNo, intAcmNoPrv, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo, intAcpPayNo1, intAcvSubNo1, objCmd, objConn, tran)
+				' Then removes the row carrying this record's keys, mapped as its insert below writes them.
+				objRpt6.DeleteData(intAcmYear, intAcmNo, intAcmNoPrv, intAcvNo, intAcmNo1, intAcvNo1, _
+						   IIf(intAcvNo2 > 0, IIf(Val(intAcmNo2) = 0, -1, Val(intAcmNo2)), Val(intAcmNo2)), intAcvNo2, intAcpPayYear, _
+						   IIf(intAcvSubNo > 0, IIf(Val(intAcpPayNo) = 0, -1, Val(intAcpPayNo)), Val(intAcpPayNo)), intAcvSubNo, _
+						   IIf(intAcvSubNo1 > 0, IIf(Val(intAcpPayNo1) = 0, -1, Val(intAcpPayNo1)), Val(intAcpPayNo1)), intAcvSubNo1, objCmd, objConn, tran)
 
 				' The BLL calls take StrToDate text rather than the SQL-expression form built
 				' above, so the dates are recomputed here.
@@ -789,9 +792,11 @@ Partial Class FrmRptExtraDtl
 				CB114.Checked = True
 				TB114.Text = "V"
 
-				' The memo comes from the query string only when no earlier entry was found;
-				' otherwise GetPreviousSelectDT1 has already filled TB151.
-				TB151.Text = strAcmMemo
+				' The memo comes from the query string only when neither an earlier entry nor a
+				' memo-only row was found; otherwise GetPreviousSelectDT1 has already filled TB151.
+				If Not bolNoData Then
+					TB151.Text = strAcmMemo
+				End If
 			End If
 
 			LBRpt6.Visible = True
@@ -817,7 +822,9 @@ Partial Class FrmRptExtraDtl
 				TB207.Text = "V"
 				CB208.Checked = False
 
-				TB251.Text = strAcmMemo
+				If Not bolNoData Then
+					TB251.Text = strAcmMemo
+				End If
 			End If
 			LBRpt7.Visible = True
 		End If

@@ -51,6 +51,9 @@ Public Class RptExtraDtlTests
                      {"TB151", "TBV2Money", "TBContractDate", "TBContractBDate", "TB101", "TB102", "TB152"}.Select(Function(id) c.Value(id) & ""))
         Assert.True(Checked(c, "CB101"))
         Assert.Null(c.Value("LBRpt6"))
+        ' Another line of the document shows the memo saved for it, not the one in its link.
+        c.GetPage(Rpt6.Replace("acvno=2", "acvno=1") & "&workstatus=edit")
+        Assert.Equal("T10 委託研究", c.Value("TB151"))
     End Sub
 
     <Fact>
