@@ -28,9 +28,10 @@ Partial Public Class ReportClass
         Dim INrr As Integer
         Dim RecordCount As Integer = 0
         ' One connection is opened here and reused for the plan lookup run for every source row.
-        ' It is closed only at the end.
+        ' It is closed at the end, also when a step fails.
         Dim TempConn As SqlClient.SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
         TempConn.Open()
+        Try
         Dim sdate As String = WebDateFun.StrToDate(SDateStr, 0)
         Dim edate As String = WebDateFun.StrToDate(EDateStr, 0)
         Dim TSDateStr As String = EDateStr
@@ -476,7 +477,9 @@ Partial Public Class ReportClass
         ' point.
         dTable = ExpDT
         dTable.Dispose()
-        MsDbFun.CloseConn(TempConn)
+        Finally
+            MsDbFun.CloseConn(TempConn)
+        End Try
         Return dTable
     End Function
 End Class
