@@ -138,7 +138,7 @@ Partial Public Class ReportClass
                   "       Left Join codPlanCode PE On PE.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  =  PE.plnPlanCode   " & vbCrLf & _
                   "       Left Join codPlanCode PN On PN.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  Like PN.plnPlanCode +'%' And PN.plnLevel=3 " & vbCrLf & _
                   "       Left Join codOutlayCode O On O.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvOutlayCode, V.acvOutlayCode)  Like  O.oulOutlayCode +'%' And O.oulLevel=1 " & vbCrLf & _
-                  "       Left Join codDepartName BD On BD.dptCode=IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo) " & vbCrLf & _
+                  "       Left Join codDepartName BD On BD.dptCode=IsNull(M1.acmBgtUnitNo, IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) " & vbCrLf & _
                   "       Left Join codDepartName WD On WD.dptCode=IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) " & vbCrLf & _
                   "       Left Join codAccKindName K On IsNull(V1.acvAccKind, V.acvAccKind) = K.accKind " & vbCrLf & _
                   "       Left Join codBgtOrigin BO On orgCode = IsNull(V1.acvBgtSourceCode, V.acvBgtSourceCode) " & vbCrLf & _
@@ -168,8 +168,8 @@ Partial Public Class ReportClass
             StrSql += " And ISNULL( V1.acvPlanCode, V.acvPlanCode)  Like @parPlanCode  " & vbCrLf
         End If
         If parAcmWordNum <> Nothing Then
-            ' The number is looked up across main records and only acmNo is matched against it.
-            StrSql += " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            ' The number is looked up among main records of the report year and only acmNo is matched against it.
+            StrSql += " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where M.acmYear=@parAcmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         End If
         If parWorkUserName <> Nothing Then
             StrSql += " And IsNull(M1.acmWorkUserNo, M.acmWorkUserNo)=@parWorkUserName "
@@ -196,8 +196,8 @@ Partial Public Class ReportClass
         ' payments and both adjustments is positive, or the original amount minus payments,
         ' advances, re-approval adjustments, award adjustments and payment adjustments is
         ' positive.
-        StrSql += " Where  IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0) - IsNull(報支調整, 0) - IsNull( 轉正調整 ,0) > 0  " & vbCrLf & _
-                                  "    Or IsNull(原簽證數,0) - IsNull(實付數,0) - IsNull(暫付數,0) -IsNull(再簽調整總數,0) -IsNull(決標調整數,0) - IsNull(報支調整, 0) > 0 " & vbCrLf
+        StrSql += " Where  ( IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0) - IsNull(報支調整, 0) - IsNull( 轉正調整 ,0) > 0  " & vbCrLf & _
+                                  "    Or IsNull(原簽證數,0) - IsNull(實付數,0) - IsNull(暫付數,0) -IsNull(再簽調整總數,0) -IsNull(決標調整數,0) - IsNull(報支調整, 0) > 0 ) " & vbCrLf
         ' "0" keeps rows with actual payments and "1" keeps rows with advances not yet settled.
         ' Any other value adds no condition.
         If parMoneyKind <> Nothing Then
@@ -205,7 +205,7 @@ Partial Public Class ReportClass
                 Case "0"
                     StrSql += " And IsNull(實付數,0) + IsNull(實付數1,0)  >0 " & vbCrLf
                 Case "1"
-                    StrSql += " And IsNull(暫付數,0) - IsNull(實付數1,0)  >0 " & vbCrLf
+                    StrSql += " And IsNull(暫付數,0) - IsNull(實付數1,0) - IsNull(轉正調整,0)  >0 " & vbCrLf
             End Select
         End If
 
@@ -291,13 +291,13 @@ Partial Public Class ReportClass
 
             StrSql += " Or ("
             If parBMoney <> 0 Then
-                StrSql += " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) >= " & parBMoney
+                StrSql += " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) >= " & parBMoney
                 If parEMoney <> 0 Then
                     StrSql += " And "
                 End If
             End If
             If parEMoney <> 0 Then
-                StrSql += " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) <= " & parEMoney
+                StrSql += " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) <= " & parEMoney
             End If
             StrSql += ") " & vbCrLf
 
