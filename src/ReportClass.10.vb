@@ -19,7 +19,7 @@ Partial Public Class ReportClass
         ' flags fall into the same group.
         rtnSTR = " Select " & vbCrLf _
             & "           IsNull(Max(acmBgtYear),Max( MyDS.acmYear)) As acmBgtYear, Max(廠商) As 廠商 " & vbCrLf _
-            & "       , IsNull(Max(NullIF(R.acmMemo,'')) As acmMemo, Max( 摘要)) As 摘要 " & vbCrLf _
+            & "       , IsNull(Max(NullIF(R.acmMemo,'')), Max( 摘要)) As 摘要 " & vbCrLf _
             & "       , Max(MyDS.V2Money) as 決標金額, Max(工作計畫) As 工作計畫 " & vbCrLf _
             & "       , Sum(實支金額) As 實支金額, Sum(暫付金額) As 暫付金額  " & vbCrLf _
             & "       , Sum( 保留金額) As 保留金額, Max(MyDS.acmYear) As acmYear  " & vbCrLf _
@@ -31,13 +31,13 @@ Partial Public Class ReportClass
             & "       , NullIF(report_y,'') As report_y, NullIF(report_n,'')  As report_n  " & vbCrLf _
             & "       , NullIF(judge_y,'') As judge_y, NullIF(judge_n,'') As judge_n  " & vbCrLf _
             & "       , NullIF(proc_s,'') As proc_s, NullIF(proc_p,'') As proc_p, NullIF(proc_o, '') As proc_o  " & vbCrLf _
-            & "       , NullIF(check_y,'') As proc_s ,  NullIF(check_n, '') As check_n   " & vbCrLf _
+            & "       , NullIF(check_y,'') As check_y ,  NullIF(check_n, '') As check_n   " & vbCrLf _
             & "       , Max(memo1) As memo1  " & vbCrLf _
             & "   From (" & vbCrLf & vbCrLf _
             & "           Select M.acmBgtYear, EV.AcmYear, IsNull(M1.acmPayName, M.acmPayName) As 廠商    " & vbCrLf _
             & "                   , IsNull(IsNull(IsNull( EV.acvMemo, M2.acmMemo), M1.acmMemo), M.acmMemo) As 摘要   " & vbCrLf _
             & "                   , EV.V2Money ,(Select plnPlanName From codPlanCode PND Where PND.codCodeVer = EV.acvOutlayYear  And EV.acvPlanCode Like PND.plnPlanCode +'%'  AND (3 BETWEEN plnLevel AND ISNULL(plnLevelEnd, plnLevel))  ) As 工作計畫  " & vbCrLf _
-            & "                   , (CASE WHEN ISNULL(acvPrePayFlag,'0')<>'1' AND acvMoney_Kind>= 11 AND  IsNull(M1.acmYear, M.acmYear)=EV.acpPayYear THEN (CASE WHEN EV.acvMoney_Kind>=12 THEN EV.PV1Money ELSE EV.PVMoney END) END) AS 實支金額  " & vbCrLf _
+            & "                   , (CASE WHEN ISNULL(acvPrePayFlag,'0')<>'1' AND acvMoney_Kind>= 11 AND  IsNull(M1.acmYear, M.acmYear)=EV.acpPayYear THEN (CASE WHEN EV.acvMoney_Kind>=12 THEN EV.PV1Money ELSE EV.acvMoney END) END) AS 實支金額  " & vbCrLf _
             & "                   , (CASE WHEN ISNULL(acvPrePayFlag,'0')='1' AND acvMoney_Kind >= 11 AND  IsNull(M1.acmYear, M.acmYear)=EV.acpPayYear THEN acvMoney END) AS 暫付金額  " & vbCrLf _
             & "                   , (CASE WHEN  acvMoney_Kind <10 THEN EV.acvMoney Else 0 END) AS 保留金額   " & vbCrLf _
             & "                   , ISNULL(ISNULL(NULLIF(M.acmTopWordNum,''),NULLIF(acmSourWordNum,'')),M.acmWordNum) as acmWordNum  " & vbCrLf _
@@ -47,7 +47,7 @@ Partial Public Class ReportClass
             & "                   (   " & vbCrLf
         ' First branch of the union: one row per deepest existing record in the chain V → V1 → V2
         ' → PV → PV1. Each code, flag and memo comes from the deepest level that has it.
-        rtnSTR = "                       SELECT     " & vbCrLf _
+        rtnSTR &= "                       SELECT     " & vbCrLf _
         & "                                   ISNULL(V.acmYear,PV.acmYear) AS acmYear, ISNULL(V.acmNo,PV.acmNo) as acmNo " & vbCrLf _
         & "                               , ISNULL(V.acvNo,PV.acvNo) as acvNo" & vbCrLf _
         & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acmNoPrv,PV.acmNoPrv),V2.acmNoPrv),V1.acmNoPrv),V.acmNo) AS acmNoPrv " & vbCrLf _
@@ -61,7 +61,7 @@ Partial Public Class ReportClass
         & "                                       End ) As acpPayYear1 " & vbCrLf _
         & "                               , PV1.acpPayNo1, PV1.acvSubNo1 " & vbCrLf _
         & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvPlanCode,PV.acvPlanCode),V2.acvPlanCode),V1.acvPlanCode),V.acvPlanCode) AS acvPlanCode " & vbCrLf _
-        & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayYear,PV.acvOutlayYear),V.acvOutlayYear),V.acvOutlayYear),V.acvOutlayYear) AS acvOutlayYear " & vbCrLf _
+        & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayYear,PV.acvOutlayYear),V2.acvOutlayYear),V1.acvOutlayYear),V.acvOutlayYear) AS acvOutlayYear " & vbCrLf _
         & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayCode,PV.acvOutlayCode),V2.acvOutlayCode),V1.acvOutlayCode),V.acvOutlayCode) AS acvOutlayCode " & vbCrLf _
         & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvBgtSourceCode,PV.acvBgtSourceCode),V2.acvBgtSourceCode),V1.acvBgtSourceCode),V.acvBgtSourceCode) AS acvBgtSourceCode  " & vbCrLf _
         & "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvAccKind,PV.acvAccKind),V2.acvAccKind),V1.acvAccKind),V.acvAccKind) AS acvAccKind  " & vbCrLf _
@@ -123,7 +123,7 @@ Partial Public Class ReportClass
         If acmYear > 0 Then
             rtnSTR &= "                                                             R1.acmYear=@acmYear AND "
         End If
-        rtnSTR &= "                                                                          V1.acmyear=r1.acmyear and V1.acmNo =r1.acmNo and V1.acvno=r1.acvno  " & vbCrLf _
+        rtnSTR &= "                                                                          V1.acmyear=r1.acmyear and V1.acmNo =r1.acmNo and V1.acvno=r1.acvno And  " & vbCrLf _
         & "                                                                           V1.acmno1=r1.acmno1 and V1.acvNo1= r1.acvno1 and r1.acmno2=0 and r1.acvno2=0 and r1.acppayyear=0 and r1.acppayno=0 and r1.acvsubno=0 and r1.acppayno1=0 and r1.acvsubno1=0) "
         rtnSTR &= " ON  "
         If acmYear > 0 Then
@@ -181,6 +181,8 @@ Partial Public Class ReportClass
         ' NULL.
         If acmYear > 0 Then
             rtnSTR &= " WHERE ISNULL(V.acmYear,PV.acmYear)=@acmYear "
+        Else
+            rtnSTR &= " WHERE 1=1 "
         End If
         If parAcmWordNum <> Nothing Then
             rtnSTR &= " And  IsNull(V.acmNo, PV.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
@@ -491,7 +493,9 @@ Partial Public Class ReportClass
         rtnSTR &= "  EV Left Join actMain M On EV.acmYear= M.acmYear And EV.acmNo=M.acmNo   "
         rtnSTR &= "  Left Join actMain1 M1 On M1.acmYear = EV.acmYear And M1.acmNo=EV.acmNo And M1.acmNo1=EV.acmNo1  "
         rtnSTR &= "  Left Join actMain2 M2 On M2.acmYear = EV.acmYear And M2.acmNo=EV.acmNo And M2.acmNo1=EV.acmNo1 And M2.acmNo2=EV.acmNo2  "
-        rtnSTR &= "  Where EV.acmYear=97  And EV.acvOutlayCode like '0251%' +'%' "
+        If acmYear > 0 Then
+            rtnSTR &= "  Where EV.acmYear=@acmYear "
+        End If
         rtnSTR &= "  ) MyDS "
         ' Review remarks and flags come from Report6, matched on the full level key of the row.
         rtnSTR &= "   Left Join Report6 R On MyDS.acmYear =R.acmYear And MyDS.acmNo = R.acmNo And MyDS.acvNo=R.acvNo "
@@ -509,6 +513,7 @@ Partial Public Class ReportClass
         ' Only groups with a positive reserved or paid total are kept, so fully settled groups and
         ' groups that net to zero or below drop out.
         rtnSTR &= "        Having(Sum(保留金額) > 0 Or Sum(實支金額) > 0)"
+        Return rtnSTR
     End Function
 
 
