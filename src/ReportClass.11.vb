@@ -100,7 +100,7 @@ Partial Public Class ReportClass
         strSQL += " AND PV.acmNo2=ISNULL(V2.acmNo2,0) AND PV.acvNo2=ISNULL(V2.acvNo2,0)" & vbCrLf
 
         ' An acmYear of 0, the default, means every year.
-        If acmYear > 0 Then strSQL += " WHERE ISNULL(V.acmYear,PV.acmYear)=@acmYear "
+        If acmYear > 0 Then strSQL += " WHERE ISNULL(V.acmYear,PV.acmYear)=@acmYear " Else strSQL += " WHERE 1=1 "
 
         ' In Visual Basic a String compared with Nothing is treated as empty, so an empty word
         ' number also skips this filter.
