@@ -218,14 +218,14 @@ Partial Public Class ReportClass
         ' that have one.
         Select Case If(parExchNoFlag, "")
             Case "0"
-                mySql += " And (IsNull(IsNull(PV1.acpPayNo, PV.acvExchNo),'')='' Or (IsNull(PV1.acvAdjustMoney,0) >0 And IsNull(PV1.acvExchNo1,'') ='' ) )   " & vbCrLf
+                mySql += " And (IsNull(IsNull(PV1.acvExchNo, PV.acvExchNo),'')='' Or (IsNull(PV1.acvAdjustMoney,0) >0 And IsNull(PV1.acvExchNo1,'') ='' ) )   " & vbCrLf
             Case "1"
-                mySql += " And (IsNull(IsNull(PV1.acpPayNo, PV.acvExchNo),'') <> '' Or (IsNull(PV1.acvAdjustMoney,0) >0 And IsNull(PV1.acvExchNo1,'') <> '' ) )   " & vbCrLf
+                mySql += " And (IsNull(IsNull(PV1.acvExchNo, PV.acvExchNo),'') <> '' Or (IsNull(PV1.acvAdjustMoney,0) >0 And IsNull(PV1.acvExchNo1,'') <> '' ) )   " & vbCrLf
             Case Else
         End Select
 
         If parAcmWordNum <> Nothing Then
-            mySql += " And  IsNull(PV1.acmNo, PV.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            mySql += " And  IsNull(PV1.acmNo, PV.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(NullIf(M.acmTopWordNum,''), NullIf(M.acmSourWordNum,'')), M.acmWordNum) =@parAcmWordNum ) "
         End If
 
         If parAcvExchNo <> Nothing Then
