@@ -279,7 +279,7 @@ Partial Public Class ReportClass
              "       Left Join codPlanCode PE On PE.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  =  PE.plnPlanCode   " & vbCrLf &
              "       Left Join codPlanCode PN On PN.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  Like PN.plnPlanCode +'%' And PN.plnLevel=3 " & vbCrLf &
              "       Left Join codOutlayCode O On O.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvOutlayCode, V.acvOutlayCode)  Like  O.oulOutlayCode +'%' And O.oulLevel=1 " & vbCrLf &
-             "       Left Join codDepartName BD On BD.dptCode=IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo) " & vbCrLf &
+             "       Left Join codDepartName BD On BD.dptCode=IsNull(M1.acmBgtUnitNo, IsNull(M.acmBgtUnitNo,  M.acmWorkUnitNo)) " & vbCrLf &
              "       Left Join codDepartName WD On WD.dptCode=IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) " & vbCrLf &
              "       Left Join codAccKindName K On IsNull(V1.acvAccKind, V.acvAccKind) = K.accKind " & vbCrLf &
              "       Left Join codBgtOrigin BO On orgCode = IsNull(V1.acvBgtSourceCode, V.acvBgtSourceCode) " & vbCrLf &
@@ -303,7 +303,7 @@ Partial Public Class ReportClass
             strTmp = strTmp & " And IsNull(M.acmBgtKind,'0')= @parAcmBgtKind " & vbCrLf
         End If
         If parAcmWordNum <> Nothing Then
-            strTmp = strTmp & " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            strTmp = strTmp & " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where M.acmYear=@parAcmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         End If
         If parWorkUserName <> Nothing Then
             strTmp = strTmp & " And IsNull(M1.acmWorkUserNo, M.acmWorkUserNo)=@parWorkUserName "
@@ -338,7 +338,7 @@ Partial Public Class ReportClass
                     strTmp = strTmp & " And IsNull(實付數,0) + IsNull(實付數1,0)  >0 " & vbCrLf
                     '暫付款(已報支實付):acvPrePayFlag=0
                 Case "1"
-                    strTmp = strTmp & " And IsNull(暫付數,0) - IsNull(實付數1,0)  >0 " & vbCrLf
+                    strTmp = strTmp & " And IsNull(暫付數,0) - IsNull(實付數1,0) - IsNull(轉正調整,0)  >0 " & vbCrLf
                     '暫付款(未報支實付):acvPrePayFlag=1
             End Select
         End If
@@ -417,13 +417,13 @@ Partial Public Class ReportClass
 
             strTmp = strTmp & " Or ("
             If parBMoney <> 0 Then
-                strTmp = strTmp & " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) >= " & parBMoney
+                strTmp = strTmp & " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) >= " & parBMoney
                 If parEMoney <> 0 Then
                     strTmp = strTmp & " And "
                 End If
             End If
             If parEMoney <> 0 Then
-                strTmp = strTmp & " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) <= " & parEMoney
+                strTmp = strTmp & " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) <= " & parEMoney
             End If
             strTmp = strTmp & ") " & vbCrLf
 
