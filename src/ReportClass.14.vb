@@ -148,7 +148,7 @@ Partial Public Class ReportClass
         resultSql &= "       Left Join codPlanCode PE On PE.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  =  PE.plnPlanCode   " & vbCrLf _
                     & "       Left Join codPlanCode PN On PN.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvPlanCode, V.acvPlanCode)  Like PN.plnPlanCode +'%' And PN.plnLevel=3 " & vbCrLf _
                     & "       Left Join codOutlayCode O On O.codCodeVer = IsNull(V1.acvOutlayYear, V.acvOutlayYear) And IsNull(V1.acvOutlayCode, V.acvOutlayCode)  Like  O.oulOutlayCode +'%' And O.oulLevel=1 " & vbCrLf _
-                    & "       Left Join codDepartName BD On BD.dptCode=IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo) " & vbCrLf _
+                    & "       Left Join codDepartName BD On BD.dptCode=IsNull(M1.acmBgtUnitNo, IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) " & vbCrLf _
                     & "       Left Join codDepartName WD On WD.dptCode=IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) " & vbCrLf _
                     & "       Left Join codAccKindName K On IsNull(V1.acvAccKind, V.acvAccKind) = K.accKind " & vbCrLf _
                     & "       Left Join codBgtOrigin BO On orgCode = IsNull(V1.acvBgtSourceCode, V.acvBgtSourceCode) " & vbCrLf _
@@ -175,10 +175,10 @@ Partial Public Class ReportClass
         If parPlanCode <> Nothing Then
             resultSql &= " And ISNULL( V1.acvPlanCode, V.acvPlanCode)  Like @parPlanCode  " & vbCrLf
         End If
-        ' The number is looked up in actMain rows of any year. The result is then matched on
+        ' The number is looked up in actMain rows of the report year. The result is then matched on
         ' acmNo only.
         If parAcmWordNum <> Nothing Then
-            resultSql &= " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            resultSql &= " And  IsNull( V1.acmNo,  V.acmNo) in (Select acmNo From actMain M Where M.acmYear=@parAcmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         End If
 
         If parWorkUserName <> Nothing Then
@@ -208,8 +208,8 @@ Partial Public Class ReportClass
         resultSql &= " ) DS " & vbCrLf
         ' Keeps rows with a positive actual-payment balance, or a positive balance on the
         ' original amount after advances and adjustments.
-        resultSql &= " Where  IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0) - IsNull(報支調整, 0) - IsNull( 轉正調整 ,0) > 0  " & vbCrLf _
-                  & "    Or IsNull(原簽證數,0) - IsNull(實付數,0) - IsNull(暫付數,0) -IsNull(再簽調整總數,0) -IsNull(決標調整數,0) - IsNull(報支調整, 0) > 0 " & vbCrLf
+        resultSql &= " Where ( IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0) - IsNull(報支調整, 0) - IsNull( 轉正調整 ,0) > 0  " & vbCrLf _
+                  & "    Or IsNull(原簽證數,0) - IsNull(實付數,0) - IsNull(暫付數,0) -IsNull(再簽調整總數,0) -IsNull(決標調整數,0) - IsNull(報支調整, 0) > 0 ) " & vbCrLf
 
         ' "0" adds a condition for rows with actual payments, and "1" adds one for rows with
         ' advances net of 實付數1. Any other value adds nothing.
@@ -218,7 +218,7 @@ Partial Public Class ReportClass
                 Case "0"
                     resultSql &= " And IsNull(實付數,0) + IsNull(實付數1,0)  >0 " & vbCrLf
                 Case "1"
-                    resultSql &= " And IsNull(暫付數,0) - IsNull(實付數1,0)  >0 " & vbCrLf
+                    resultSql &= " And IsNull(暫付數,0) - IsNull(實付數1,0) - IsNull(轉正調整,0)  >0 " & vbCrLf
             End Select
         End If
 
@@ -303,13 +303,13 @@ Partial Public Class ReportClass
             resultSql &= ") " & vbCrLf
             resultSql &= " Or ("
             If Not parBMoney = 0.0 Then
-                resultSql &= " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) >= " & parBMoney
+                resultSql &= " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) >= " & parBMoney
                 If Not parEMoney = 0.0 Then
                     resultSql &= " And "
                 End If
             End If
             If Not parEMoney = 0.0 Then
-                resultSql &= " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) <= " & parEMoney
+                resultSql &= " IsNull(簽證數,0) - IsNull(實付數,0) - IsNull(實付數1,0)  - IsNull(報支調整, 0) - IsNull(轉正調整,0) <= " & parEMoney
             End If
             resultSql &= ") " & vbCrLf
             resultSql &= " ) " & vbCrLf
