@@ -165,7 +165,7 @@ Partial Public Class ReportClass
     ) As String
         Dim tmpStr As String
         tmpStr += " Select Max(acmPayName) as acmPayName, Max(摘要) as 摘要,  Max(acvOutlayYear) as acvOutlayYear , Max(acvOutlayCode) as acvOutlayCode "
-        tmpStr += " , Max(acvPlanCode) as acvPlanCode, Max(工作計畫) as 工作計畫,  Max(實支金額) as 實支金額 , Sum(暫付金額) as 暫付金額 "
+        tmpStr += " , Max(acvPlanCode) as acvPlanCode, Max(工作計畫) as 工作計畫,  Sum(實支金額) as 實支金額 , Sum(暫付金額) as 暫付金額 "
         tmpStr += " , Sum(已撥數) as 已撥數, Sum(保留金額) as 保留金額,  Sum(繳回款) as 繳回款 , Sum(暫付金額) as 暫付金額 "
         tmpStr += " , Max(acmYear) as acmYear, Max(acmMarkDate) AS acmMarkDate, max(acmSubsidyCode) As acmSubsidyCode  "
         tmpStr += " From  ( "
@@ -176,14 +176,14 @@ Partial Public Class ReportClass
         tmpStr += " , (Select plnPlanName From codPlanCode PND where PND.codCodeVer=EV.acvOutlayYear And EV.acvPlanCode Like PND.plnPlanCode +'%' And (3 Between PND.plnLevel and plnLevelEnd) ) as 工作計畫 "
         ' Amounts count only when the document year equals the pay year. Rows from other years
         ' still add to the reserved total.
-        tmpStr += " , (CASE WHEN ISNULL(acvPrePayFlag,'0')<>'1' AND acvMoney_Kind>= 11 AND M.acmYear=acpPayYear THEN (CASE WHEN acvMoney_Kind>=12 THEN PV1Money ELSE PVMoney END) END) AS 實支金額 " & vbNewLine
-        tmpStr += " , (CASE WHEN ISNULL(acvPrePayFlag,'0')='1' AND acvMoney_Kind >= 11 AND M.acmYear=acpPayYear THEN acvMoney END) AS 暫付金額 " & vbNewLine
-        tmpStr += ", IsNull((CASE WHEN  acvMoney_Kind >= 11 AND M.acmYear=acpPayYear THEN acvMoney END),0)  AS 已撥數" & vbNewLine
+        tmpStr += " , (CASE WHEN ISNULL(acvPrePayFlag,'0')<>'1' AND acvMoney_Kind>= 11 AND EV.acmYear=acpPayYear THEN (CASE WHEN acvMoney_Kind>=12 THEN PV1Money ELSE PVMoney END) END) AS 實支金額 " & vbNewLine
+        tmpStr += " , (CASE WHEN ISNULL(acvPrePayFlag,'0')='1' AND acvMoney_Kind >= 11 AND EV.acmYear=acpPayYear THEN acvMoney END) AS 暫付金額 " & vbNewLine
+        tmpStr += ", IsNull((CASE WHEN  acvMoney_Kind >= 11 AND EV.acmYear=acpPayYear THEN acvMoney END),0)  AS 已撥數" & vbNewLine
         tmpStr += " , (CASE WHEN  acvMoney_Kind <10  THEN EV.acvMoney END) AS 保留金額 "
-        tmpStr += " , (CASE WHEN acvMoney_Kind=12 AND M.acmYear=acpPayYear THEN EV.acvAdjustMoney ELSE 0 END) AS 繳回款 " & vbNewLine
+        tmpStr += " , (CASE WHEN acvMoney_Kind=12 AND EV.acmYear=acpPayYear THEN EV.acvAdjustMoney ELSE 0 END) AS 繳回款 " & vbNewLine
         tmpStr += " , M.acmMarkDate "
         tmpStr += " , acvMoney_Kind, acvMoney_ResFlag , EV.acmYear "
-        tmpStr += " , ISNULL(ISNULL(NULLIF(M.acmTopWordNum,''),NULLIF(acmSourWordNum,'')),M.acmWordNum) as acmWordNum "
+        tmpStr += " , ISNULL(ISNULL(ISNULL(NULLIF(M.acmTopWordNum,''),NULLIF(acmSourWordNum,'')),M.acmWordNum), (Select ISNULL(ISNULL(NULLIF(MW.acmTopWordNum,''),NULLIF(MW.acmSourWordNum,'')),MW.acmWordNum) From ActMain MW Where MW.acmYear=EV.acmYear And MW.acmNo=EV.acmNo)) as acmWordNum "
         tmpStr += " FROM ( " & vbNewLine
         tmpStr += DB.LSBAct.DAT.ReportFun.GetPayDetailSQL(parEDate, parSDate, 3, 0, True, True, True, True, True, Nothing, 5, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         tmpStr += " ) EV " & vbNewLine
