@@ -131,6 +131,7 @@ Partial Public Class ReportClass
                 If parDT.Rows.Count > 0 Then
                     drNew("FootMemo") = parDT.Rows(0).Item("FootMemo")
                 End If
+                parAimDT.Rows.Add(drNew)
 
                 strOldOutYear = dv.Item(i).Item("acvOutlayYear")
 
@@ -327,6 +328,7 @@ Partial Public Class ReportClass
                 If parDT.Rows.Count > 0 Then
                     drNew("FootMemo") = parDT.Rows(0).Item("FootMemo")
                 End If
+                parAimDT.Rows.Add(drNew)
             End If
 
         Next
