@@ -33,6 +33,7 @@ Partial Public Class ReportClass
         ' The connection is shared by every plan lookup in the loop and is closed just before the
         ' table is returned.
         Dim cn As SqlConnection = ToolFun.NewConn(Nothing, Nothing) : cn.Open()
+        Try
         Dim CDateStr As String = DateFun.StrToDate(SDateStr, 0)
         Dim EcDateStr As String = DateFun.StrToDate(EDateStr, 0)
 
@@ -60,6 +61,7 @@ Partial Public Class ReportClass
         DT = GetRpt06DT(SelDateStr1, SelDateStr2, SelacmYear, SelacvOutlayYear, _
                         SelacmBgtUnitNo, SelacmWorkUnitNo, SelplanCode, SeloulOutlayCode, _
                         SelMoneyCase, SelSelectField, RtnSQL, FinParams, -1, -1, Nothing, Nothing, parPayName)
+        SQL = RtnSQL : Params = FinParams
 
         TmpDT2 = New DataTable
         TmpDT2.Columns.Add("DataNo")
@@ -469,8 +471,10 @@ Partial Public Class ReportClass
 
         DT.Dispose()
 
+        Finally
         '將資料庫關閉。
         ToolFun.CloseConn(cn)
+        End Try
 
         Return DT
 
