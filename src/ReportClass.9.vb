@@ -54,10 +54,9 @@ Partial Public Class ReportClass
         tmpSQL += "      , Max(MyDS.acmNo1) As acmNo1, Max(IsNull(MyDs.acmNo2,0)) As acmNo2 " & vbCrLf
         tmpSQL += "      , Max(WorkDepName) as WorkDepName, Sum(acvAdjustMoney) As acvAdjustMoney " & vbCrLf
         ' Prefers V1Money over VMoney. For example, VMoney 1000 with actual 600, adjustment 50 and
-        ' advance 100 leaves 250. If every row's actual or advance is NULL, that sum is NULL and
-        ' so is the balance.
+        ' advance 100 leaves 250. If every row's actual or advance is NULL, that sum counts as 0.
         tmpSQL += "      , IsNull(Max(V1Money), Max(VMoney)) " _
-            & " - ( Sum(實支金額 ) +  sum(acvAdjustMoney) + SUM(暫付金額) ) As VisaMoneyLeft " & vbCrLf
+            & " - ( IsNull(Sum(實支金額 ),0) +  sum(acvAdjustMoney) + IsNull(SUM(暫付金額),0) ) As VisaMoneyLeft " & vbCrLf
         tmpSQL += "      , IsNull(Max(acpMarkDateP1), Max(acpMarkDateP)) AS acpMarkDate " & vbCrLf
         tmpSQL += "      , Max(ContractEDate) As ContractEDate " & vbCrLf
         tmpSQL += "      , Max(ContractBDate) As ContractBDate  " & vbCrLf
@@ -251,6 +250,7 @@ Partial Public Class ReportClass
             WebMsgFun.Show(ex.Message)
             Return rtnDT
         Finally
+            Cn.Dispose()
         End Try
 
         Return rtnDT
