@@ -169,7 +169,7 @@ Partial Public Class ReportClass
       WebMsgFun.Show(ex.Message)
 
     Finally
-
+      MyCn.Dispose()
     End Try
     Return MyDT
 
