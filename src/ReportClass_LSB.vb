@@ -61,20 +61,20 @@ Partial Public Class ReportClass
                     ' This builds a 'yyyy/MM/dd' string from the stored year, month and day, so
                     ' year 112, month 3, day 5 gives '2023/03/05'. The test is a string
                     ' comparison, so @parBDate and @parEDate must use the same zero-padded form.
-                    sqlTxt &= "      AND (LTRIM(P1D.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))>=@parBDate " & vbCrLf
+                    sqlTxt &= "      AND (LTRIM(IsNull(P1D.acpPayYear1, P1D.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))>=@parBDate " & vbCrLf
                 End If
 
                 If parEDate <> Nothing Then
-                    sqlTxt &= "      AND (LTRIM(P1D.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))<=@parEDate " & vbCrLf
+                    sqlTxt &= "      AND (LTRIM(IsNull(P1D.acpPayYear1, P1D.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))<=@parEDate " & vbCrLf
                 End If
             End If
         Else
             If parBDate <> Nothing Then
-                sqlTxt &= "      AND (LTRIM(P1D.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))>=@parBDate " & vbCrLf
+                sqlTxt &= "      AND (LTRIM(IsNull(P1D.acpPayYear1, P1D.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))>=@parBDate " & vbCrLf
             End If
 
             If parEDate <> Nothing Then
-                sqlTxt &= "      AND (LTRIM(P1D.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))<=@parEDate " & vbCrLf
+                sqlTxt &= "      AND (LTRIM(IsNull(P1D.acpPayYear1, P1D.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1D.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1D.acpPayDay),2))<=@parEDate " & vbCrLf
             End If
         End If
         sqlTxt &= "                      Where PV1D.acmYear=PV.acmYear and PV1D.acmno=pv.acmno And PV1D.acvno=pv.acvno " & vbCrLf
@@ -166,7 +166,7 @@ Partial Public Class ReportClass
         If parAcmWordNum <> Nothing Then
             ' The voucher's word number is taken from the top word number, then the source word
             ' number, then its own.
-            sqlTxt &= " And  PV.acmNo  in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            sqlTxt &= " And  PV.acmNo  in (Select acmNo From actMain M Where M.acmYear=PV.acmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         End If
 
         If parAcvExchNo <> Nothing Then
@@ -178,9 +178,9 @@ Partial Public Class ReportClass
         sqlTxt &= vbCrLf & " Union All " & vbCrLf
 
         sqlTxt &= " Select " & vbCrLf
-        sqlTxt &= "       IsNull(PV1.acmYear, PV.acmYear) As acmYear, IsNull(PV1.acmNo, PV.acmNo) As acmNo, IsNull(PV.acvNo,   PV.acvNo ) As acvNo " & vbCrLf
-        sqlTxt &= "    , IsNull(PV1.acmNo1, PV. acmNo1) As acmNo1,  IsNull(PV.acvNo1,  PV.acvNo1) As acvNo1 " & vbCrLf
-        sqlTxt &= "    , IsNull(PV.acmNo2,  PV.acmNo2) As acmNo2,  IsNull(PV1.acvNo2, PV.acvNo2 ) As acvNo2 " & vbCrLf
+        sqlTxt &= "       IsNull(PV1.acmYear, PV.acmYear) As acmYear, IsNull(PV1.acmNo, PV.acmNo) As acmNo, IsNull(PV1.acvNo,   PV.acvNo ) As acvNo " & vbCrLf
+        sqlTxt &= "    , IsNull(PV1.acmNo1, PV. acmNo1) As acmNo1,  IsNull(PV1.acvNo1,  PV.acvNo1) As acvNo1 " & vbCrLf
+        sqlTxt &= "    , IsNull(PV1.acmNo2,  PV.acmNo2) As acmNo2,  IsNull(PV1.acvNo2, PV.acvNo2 ) As acvNo2 " & vbCrLf
 
         sqlTxt &= "    , IsNull(PV1.acpPayYear, PV.acpPayYear) As acpPayYear,  IsNull(PV1.acpPayNo,  PV.acpPayNo) As acpPayNo, IsNull(PV1.acvSubNo,  PV.acvSubNo ) As acvSubNo " & vbCrLf
         ' Split keys default to 0 so that they print as digits in the payment key built by
@@ -282,7 +282,7 @@ Partial Public Class ReportClass
         End Select
 
         If parAcmWordNum <> Nothing Then
-            sqlTxt &= " And  PV1.acmNo in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+            sqlTxt &= " And  PV1.acmNo in (Select acmNo From actMain M Where M.acmYear=PV1.acmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         End If
 
         If parAcvExchNo <> Nothing Then
@@ -361,7 +361,7 @@ Partial Public Class ReportClass
         sqlTxt &= " Left Join " & vbCrLf
         ' @parAcmYear is referenced here unconditionally, so the command must always define it,
         ' even when parAcmYear is 0.
-        sqlTxt &= "       (actMain M Left Join actMain1 M1 On M.acmYear=@parAcmYear and M1.acmYear =@parAcmYear And M.acmYear=M1.acmYear And M.acmNo=M1.acmNo)" & vbCrLf
+        sqlTxt &= "       (actMain M Left Join actMain1 M1 On (@parAcmYear<=0 Or (M.acmYear=@parAcmYear and M1.acmYear =@parAcmYear)) And M.acmYear=M1.acmYear And M.acmNo=M1.acmNo)" & vbCrLf
         ' Values from actMain1 take precedence over actMain. acmNo1 is matched with Null treated
         ' as 0.
         sqlTxt &= "   On DS.acmYear=IsNull(M1.acmYear , M.acmYear)  And DS.acmNoPrv = IsNull(M1.acmNo, M.acmNo) And IsNull(DS.acmNo1,0)=IsNull(M1.acmNo1 ,0) " & vbCrLf
