@@ -8,9 +8,11 @@ Public Class BLLSubsidy
    Private objCn As SqlConnection
    Private objTrans As SqlTransaction
    Private objCm As SqlCommand
+   Private isOwnCn As Boolean
 
    Public Sub New()
       objCn = NewConn()
+      isOwnCn = True
    End Sub
 
    Public Sub New(ByVal parCn As SqlConnection, _
@@ -222,11 +224,21 @@ Public Class BLLSubsidy
                                      DALSubsidy.GetSelectSql(parCodCodeVer, parSubCatCode, parSelectTxt, _
                                      parWhereTxt, parOrderTxt), arrPara)
 
+         If parTrans IsNot Nothing Then
+            objSqlCm.Connection = parTrans.Connection
+            objSqlCm.Transaction = parTrans
+         ElseIf objTrans IsNot Nothing Then
+            objSqlCm.Connection = objTrans.Connection
+            objSqlCm.Transaction = objTrans
+         End If
+
          dtRtn = GetDbTable(objSqlCm)
       Catch ex As Exception
          Throw ex
       Finally
-         CloseConn(objCn)
+         If isOwnCn Then
+            CloseConn(objCn)
+         End If
       End Try
       Return dtRtn
    End Function
