@@ -82,11 +82,11 @@ Public Class WebForm1
         Catch sqlErr As SqlException
             ' Only the invalid object name error noted in the next Catch creates the table. Any
             ' other SQL error or other exception is ignored, and the page goes on loading.
-            If sqlErr.ErrorCode = "-2146232060" Then
+            If sqlErr.Number = 208 Then
                 MsDbFun.GetDbExec(GetCreateGroupWordNumTableSql())
             End If
         Catch e As Exception
-            '-2146232060  Invalid object name 'RptGroupWordNum'
+            '208  Invalid object name 'RptGroupWordNum'
         End Try
     End Sub
 
@@ -362,7 +362,11 @@ Public Class WebForm1
                 End If
             End With
         End With
-        LoadDataSet = MsDbFun.GetDbTable(ccCmd)
+        Try
+            LoadDataSet = MsDbFun.GetDbTable(ccCmd)
+        Finally
+            MsDbFun.CloseConn(myConn)
+        End Try
     End Function
 
     Private Sub DataGrid1_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemDataBound
@@ -388,6 +392,7 @@ Public Class WebForm1
         Else
             ccDS = LoadDataSet()
         End If
+        If ccDS Is Nothing Then Exit Sub
         ' The page count is recomputed from fresh data because rows may have changed since the
         ' grid was last bound. E.g. 45 rows at a page size of 20 give 45 \ 20 = 2, plus 1 for the
         ' remainder, so 3 pages; a request for page index 3 is moved to 2.
@@ -396,7 +401,7 @@ Public Class WebForm1
             intPage = intPage + 1
         End If
         If e.NewPageIndex > intPage - 1 Then    ''當資料異動過後,現在的頁次比原來可用之頁次多時
-            DataGrid1.CurrentPageIndex = intPage - 1      ''將頁次設成最後一頁
+            DataGrid1.CurrentPageIndex = Math.Max(intPage - 1, 0)      ''將頁次設成最後一頁
         End If
         DataGrid1.DataSource = ccDS
         DataGrid1.DataBind()
@@ -449,6 +454,7 @@ Public Class WebForm1
 
         Dim myConn As SqlConnection = MsDbFun.NewConn
 
+        Try
         For i = 0 To DataGrid1.Items.Count - 1
             txtNewText = CType(DataGrid1.Items(i).FindControl("TBdgGroupWordNum"), TextBox)
             If txtNewText.Visible Then
@@ -471,6 +477,9 @@ Public Class WebForm1
                 End If
             End If
         Next i
+        Finally
+            MsDbFun.CloseConn(myConn)
+        End Try
     End Sub
 
     Private Function GetNewDataDT() As DataTable
