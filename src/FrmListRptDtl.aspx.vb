@@ -80,9 +80,9 @@ Partial Class FrmListRptDtl
 
         Catch ex As SqlClient.SqlException
 
-            ' Only a SqlException with this ErrorCode runs the create script. Any other failure of
-            ' the probe is ignored and page load continues.
-            If ex.ErrorCode = "-2146232060" Then
+            ' Only a SqlException with this Number (invalid object name) runs the create script. Any
+            ' other failure of the probe is ignored and page load continues.
+            If ex.Number = 208 Then
                 '-----表不存在-----
                 Call ToolsFun.MsDbFun.GetDbExec(GetCreateGroupWordNumTableSql())
             End If
@@ -376,7 +376,11 @@ Partial Class FrmListRptDtl
             End With
         End With
 
-        dtTmp = ToolsFun.MsDbFun.GetDbTable(cmd)
+        Try
+            dtTmp = ToolsFun.MsDbFun.GetDbTable(cmd)
+        Finally
+            Call ToolsFun.MsDbFun.CloseConn(conn)
+        End Try
 
         Return dtTmp
     End Function
@@ -420,6 +424,7 @@ Partial Class FrmListRptDtl
         Else
             dtTmp = LoadDataSet()
         End If
+        If dtTmp Is Nothing Then Exit Sub
 
         intRecCnt = dtTmp.Rows.Count
         ' The page count rounds up. 45 rows with PageSize 20 give 45 \ 20 = 2, plus 1 for the
@@ -428,7 +433,7 @@ Partial Class FrmListRptDtl
         If intRecCnt Mod DataGrid1.PageSize > 0 Then intPageCnt += 1
 
         If e.NewPageIndex > intPageCnt - 1 Then
-            DataGrid1.CurrentPageIndex = intPageCnt - 1
+            DataGrid1.CurrentPageIndex = Math.Max(intPageCnt - 1, 0)
         End If
 
         DataGrid1.DataSource = dtTmp
@@ -493,6 +498,7 @@ Partial Class FrmListRptDtl
 
         conn = ToolsFun.MsDbFun.NewConn()
 
+        Try
         For intI = 0 To DataGrid1.Items.Count - 1
             objTB = CType(DataGrid1.Items(intI).FindControl("TBdgGroupWordNum"), TextBox)
             If objTB.Visible Then
@@ -516,6 +522,9 @@ Partial Class FrmListRptDtl
                 End If
             End If
         Next
+        Finally
+            Call ToolsFun.MsDbFun.CloseConn(conn)
+        End Try
 
     End Sub
 

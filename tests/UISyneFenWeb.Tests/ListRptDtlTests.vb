@@ -123,6 +123,12 @@ Public Class ListRptDtlTests
             Dim second = Grid(c)
             Assert.Equal(3, second.Count)
             Assert.All(second, Sub(r) Assert.Contains("協會", r(5)))
+            ' With the grants gone meanwhile, page 1 lists nothing instead of failing.
+            TestDb.Exec("Delete From actPayVisa Where acmYear=107 And acmNo In (Select acmNo From actPay Where acmYear=107 And acpPayName Like N'%協會%'); " &
+                        "Delete From actPay Where acmYear=107 And acpPayName Like N'%協會%'")
+            c.Post(Nothing, Nothing, Regex.Match(c.Html, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)"">1<").Groups(1).Value)
+            Assert.Empty(Grid(c))
+            Seed(22)
         Next
     End Sub
 
