@@ -249,7 +249,7 @@ Partial Public Class ReportClass
         If parWorkDepCode <> Nothing Then Sqlstr &= " And M.acmWorkUnitNo = @parWorkDepCode " & vbCrLf
         If parOulYear > 0 Then Sqlstr &= " And V.acvOutlayYear = @parOulYear  " & vbCrLf
         If parAcmBgtKind <> Nothing Then Sqlstr &= " And IsNull(M.acmBgtKind,'0')= @parAcmBgtKind " & vbCrLf
-        If parAcmWordNum <> Nothing Then Sqlstr &= " And V.acmNo in (Select acmNo From actMain M Where IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
+        If parAcmWordNum <> Nothing Then Sqlstr &= " And V.acmNo in (Select acmNo From actMain M Where M.acmYear=V.acmYear And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) =@parAcmWordNum ) "
         If parWorkUserName <> Nothing Then Sqlstr &= " And M.acmWorkUserNo=@parWorkUserName "
         If parAcpPayName <> Nothing Then Sqlstr &= " And M.acmPayName Like @parAcpPayName "
         If parBizCode <> Nothing Then Sqlstr &= " And V.acvBizCode  = @parBizCode  " & vbCrLf
