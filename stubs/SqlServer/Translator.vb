@@ -1,6 +1,6 @@
 ' Part of the SQL Server stand-in (stubs/SqlServer): turns the T-SQL batches the site sends into
 ' PostgreSQL statements. It is a tokenizer plus targeted rewrites over the token list (aware of
-' parenthesis depth), not a parser; it covers the constructs listed in shared/inventory/tsql.md.
+' parenthesis depth), not a parser; it covers the constructs the site's SQL uses.
 ' functions.sql beside this file installs what the output relies on: citext (character columns,
 ' so = and LIKE ignore case), the gtmp schema for ## tables, the tsql_* functions with SQL
 ' Server's semantics, + on text (concatenation; numbers keep +), and the varchar/number/date

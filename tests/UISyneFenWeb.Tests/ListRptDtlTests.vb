@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' FrmListRptDtl and WebForm1 (issue 11): report-6/7 rows listed from the pay-detail temp table
+' FrmListRptDtl and WebForm1: report-6/7 rows listed from the pay-detail temp table
 ' and from the payment records, and group numbers saved into RptGroupWordNum. Rows of year 107
 ' and codes starting T11 only.
 Public Class ListRptDtlTests

@@ -1,4 +1,4 @@
-' FrmLockData (issue 6) and FrmEditPayName (issue 7), driven through the running site. Rows of
+' FrmLockData and FrmEditPayName, driven through the running site. Rows of
 ' year 101 only; basBaseData is one row for the whole site and is left NULL afterwards.
 Public Class LockDataTests
     <Fact>
@@ -72,7 +72,7 @@ Public Class EditPayNameTests
         CleanUp()
     End Sub
 
-    ' S14: the name shown and the name saved are both the header row's, acmnoprv or else acmno.
+    ' The name shown and the name saved are both the header row's, acmnoprv or else acmno.
     <Fact>
     Public Sub ReadsAndWritesTheHeaderRow()
         CleanUp()

@@ -1,4 +1,4 @@
-' FrmPrint1 (issue 12): Report06, Report07 and the cover sheet of year 108, with 107 as an earlier
+' FrmPrint1: Report06, Report07 and the cover sheet of year 108, with 107 as an earlier
 ' outlay year; codes without a year column, and the 107 codes, carry the tag T12.
 Public Class Print1Tests
     Private Const Seed As String =

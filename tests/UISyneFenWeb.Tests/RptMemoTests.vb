@@ -1,4 +1,4 @@
-' FrmRptMemo (issue 8): report foot memos of year 102; other years' rows may be listed too.
+' FrmRptMemo: report foot memos of year 102; other years' rows may be listed too.
 Public Class RptMemoTests
     ' Year and code of the row marked "V" (the selected row) in the grid.
     Private Shared Function Selected(c As SiteClient) As String
