@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The pay-detail row set (EV/DS in the reports), built on the project's own
-''' ReportClass.GetPayDetailSQL (src/ReportClass.11.vb): the same five UNION ALL parts and the
+''' ReportClass.GetPayDetailSQL (src/ReportClass.PayDetailSql.vb): the same five UNION ALL parts and the
 ''' same result columns. Part 1 lists every voucher chain at its deepest stage; parts 2 to 5 list
 ''' what is left at the ActVisa, ActVisa1, ActVisa2 and ActPayVisa stages after later stages drew
 ''' on them. acvMoney_Kind is 1, 2, 3 for the visa stages and 11, 12 for ActPayVisa and
