@@ -224,15 +224,7 @@ Public Class BLLSubsidy
                                      DALSubsidy.GetSelectSql(parCodCodeVer, parSubCatCode, parSelectTxt, _
                                      parWhereTxt, parOrderTxt), arrPara)
 
-         If parTrans IsNot Nothing Then
-            objSqlCm.Connection = parTrans.Connection
-            objSqlCm.Transaction = parTrans
-         ElseIf objTrans IsNot Nothing Then
-            objSqlCm.Connection = objTrans.Connection
-            objSqlCm.Transaction = objTrans
-         End If
-
-         dtRtn = GetDbTable(objSqlCm)
+         dtRtn = GetDbTable(objSqlCm, Nothing, If(parTrans, objTrans))
       Catch ex As Exception
          Throw ex
       Finally
