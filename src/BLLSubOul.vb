@@ -35,9 +35,8 @@ Public Class BLLSubOul
         parameter(0).Value = IIf(parCodCodeVer > 0, parCodCodeVer, SqlTypes.SqlInt16.Null)
         parameter(1).Value = IIf(parSubCatCode <> Nothing, parSubCatCode, DBNull.Value)
         parameter(2).Value = IIf(parOutlayCode <> Nothing, parOutlayCode, DBNull.Value)
-        ' The old-key values take the same mapped values as the new values above. They are
-        ' mapped to NULL the same way, and they match the new values, so the row is located by the same key it
-        ' is written with.
+        ' The old-key values are the new values as mapped above, so the row is located by the same
+        ' key it is written with.
         parameter(3).Value = parameter(0).Value
         parameter(4).Value = parameter(1).Value
         parameter(5).Value = parameter(2).Value
