@@ -5,13 +5,11 @@
     <meta charset="utf-8" />
     <title>報表附註說明維護</title>
     <script type="text/javascript">
-        // BtnSearch runs this before it posts back; the code appends TBFindSql to the WHERE clause.
+        // BtnSearch runs this before it posts back; the code searches the rows for the text in TBFindSql.
         function fnCallSearchDialog() {
             var s = window.prompt('請輸入搜尋條件（報表代碼或附註文字，空白為全部）：', '');
             if (s === null) return;
-            s = s.replace(/'/g, "''");
-            document.getElementById('TBFindSql').value =
-                s === '' ? '' : " And (RptCode Like '%" + s + "%' Or RptMemo Like '%" + s + "%')";
+            document.getElementById('TBFindSql').value = s;
         }
     </script>
 </head>

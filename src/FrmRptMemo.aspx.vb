@@ -268,6 +268,14 @@ Partial Public Class FrmRptMemo
         Dim objQuery As New BLLcodReportMemo  '宣告資料處理元件
         Dim objTbQuery As New DataTable  '宣告回傳資料集
 
+        ' parWhereTxt is the text typed in the search dialog; it reaches the SQL only as @parFindTxt.
+        If parWhereTxt <> Nothing Then
+            parSqlCm = New SqlCommand
+            parSqlCm.Parameters.AddWithValue("@parFindTxt", "%" & parWhereTxt & "%")
+            parWhereTxt = " And (RptCode Like @parFindTxt Or RptMemo Like @parFindTxt)"
+        End If
+        ' The order comes back from the client, so only a grid column's sort expression with ASC or DESC is kept.
+        If Not DataGrid1.Columns.Cast(Of DataGridColumn)().Any(Function(c) c.SortExpression <> "" AndAlso (parOrderTxt = c.SortExpression & " ASC" OrElse parOrderTxt = c.SortExpression & " DESC")) Then parOrderTxt = Nothing
         If parOrderTxt = Nothing Or parOrderTxt = "" Then
             parOrderTxt = " rptYear Desc, rptCode Desc" '作語法
 
@@ -338,7 +346,7 @@ Partial Public Class FrmRptMemo
         TBOrderTxt.Value = strOrder
 
         Dim objQuery As New BLLcodReportMemo
-        DataGrid1.DataSource = objQuery.GetSelectData(, , , TBFindSql.Value, strOrder)
+        DataGrid1.DataSource = LoadGrid1Data(, , , TBFindSql.Value, strOrder)
         DataGrid1.DataBind()
     End Sub
 

@@ -5,13 +5,11 @@
     <meta charset="utf-8" />
     <title>獎補助類別與用途別設定</title>
     <script type="text/javascript">
-        // BtnSearch runs this before it posts back; the code appends TBFindSql to the WHERE clause.
+        // BtnSearch runs this before it posts back; the code searches the rows for the text in TBFindSql.
         function fnCallSearchDialog() {
             var s = window.prompt('請輸入搜尋條件（類別代碼或類別名稱，空白為全部）：', '');
             if (s === null) return;
-            s = s.replace(/'/g, "''");
-            document.getElementById('TBFindSql').value =
-                s === '' ? '' : " And (SubCatCode Like '%" + s + "%' Or SubCatName Like '%" + s + "%')";
+            document.getElementById('TBFindSql').value = s;
         }
     </script>
 </head>

@@ -551,6 +551,14 @@ Partial Class FrmSubOul
         Dim strSelectTxt As String
 
         strSelectTxt = "Select  codCodeVer, SubCatCode, REPLICATE('　', ISNULL(SubCatLevel, 0) - 1) + SubCatName  As SubCatName, SubCatLevel  "
+        ' parWhereTxt is the text typed in the search dialog; it reaches the SQL only as @parFindTxt.
+        If parWhereTxt <> Nothing Then
+            parSqlCm = New SqlCommand
+            parSqlCm.Parameters.AddWithValue("@parFindTxt", "%" & parWhereTxt & "%")
+            parWhereTxt = " And (SubCatCode Like @parFindTxt Or SubCatName Like @parFindTxt)"
+        End If
+        ' The order comes back from the client, so only a grid column's sort expression with ASC or DESC is kept.
+        If Not DataGrid1.Columns.Cast(Of DataGridColumn)().Any(Function(c) c.SortExpression <> "" AndAlso (parOrderTxt = c.SortExpression & " ASC" OrElse parOrderTxt = c.SortExpression & " DESC")) Then parOrderTxt = Nothing
         '呼叫BLL執行SELECT
         objDT = objBLL.GetSelectData(parcodCodeVer, parSubCatCode, strSelectTxt, parWhereTxt, parOrderTxt, parSqlCm, parSqlCn, parSqlTrans)
         Return objDT

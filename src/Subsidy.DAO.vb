@@ -220,6 +220,13 @@ Public Class BLLSubsidy
             arrPara.Add(cmdPara)
          End If
 
+         ' The values that parWhereTxt names come as the parameters of parSqlCm.
+         If parSqlCm IsNot Nothing Then
+            For Each cmdPara In parSqlCm.Parameters
+               arrPara.Add(CType(cmdPara, ICloneable).Clone())
+            Next
+         End If
+
          Dim objSqlCm As SqlCommand = MyToolFun.SQLDBTool.CreateSqlCommand( _
                                      DALSubsidy.GetSelectSql(parCodCodeVer, parSubCatCode, parSelectTxt, _
                                      parWhereTxt, parOrderTxt), arrPara)

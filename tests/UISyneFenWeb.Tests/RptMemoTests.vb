@@ -45,13 +45,18 @@ Public Class RptMemoTests
         Next
         Dim c = SiteClient.SignIn("102")
         c.GetPage("FrmRptMemo.aspx")
-        Dim search = Sub(s As String) c.Post("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", If(s = "", "", " And (RptCode Like '%" & s & "%' Or RptMemo Like '%" & s & "%')")}})
+        Dim search = Sub(s As String) c.Post("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", s}})
         Dim jump = Sub(code As String) c.Post(Nothing, New Dictionary(Of String, String) From {{"TBSearchSql", code}}, "TBSearchSql")
         Dim listed = Function() String.Join(",", c.Rows().Where(Function(r) r.Count = 5 AndAlso r(1) <> "年度").Select(Function(r) r(1) & "/" & r(2)))
 
         ' Search, then sort by code: the filter holds.
         search("T8 x2")
         Assert.Equal("102/21,102/20", listed())
+        ' The dialog's text is matched as text, quotes included.
+        TestDb.Exec("Update codReportMemo Set RptMemo = N'T8 x21''s' Where RptYear = 102 And RptCode = '21'")
+        search("x21's")
+        Assert.Equal("102/21", listed())
+        search("T8 x2")
         c.Post(Nothing, Nothing, "DataGrid1$ctl01$ctl01")
         Assert.Equal("102/20,102/21", listed())
         jump("21")

@@ -60,6 +60,14 @@ Public Class SubOulTests
         Assert.Equal({"5101"}, Links(105, "T9A"))
         Assert.Equal("T9 類別改", TestDb.Scalar("Select SubCatName From codSubsidyCatName Where codCodeVer = 105 And SubCatCode = 'T9A'"))
 
+        ' The search dialog's text is matched as text; the code box jumps back to the row.
+        c.Post("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "9 類別"}})
+        Assert.Equal({"105|T9A|T9 類別改|1"}, Grid(c))
+        c.Post("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "T9'"}})
+        Assert.Empty(Grid(c))
+        c.Post("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", ""}})
+        c.Post(Nothing, New Dictionary(Of String, String) From {{"TBSearchSql", "T9A"}}, "TBSearchSql")
+
         c.Post("BtnDelete")
         Assert.Empty(Grid(c))
         Assert.Equal(0, CInt(TestDb.Scalar("Select Count(*) From codSubsidyCatName Where codCodeVer = 105")))
