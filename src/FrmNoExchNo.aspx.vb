@@ -204,6 +204,7 @@ Partial Class FrmNoExchNo
 
                     If ((old5PlanCode <> .Rows(i)("GBAL5PlanCode") & "" And
                          i > 0)) Then
+                        Dim lastRow As DataRow = .Rows(i - 1)   ' the closing group's last detail row, before any total is inserted
 
                         '統計小計
                         If sum4 > 0 Then
@@ -232,9 +233,9 @@ Partial Class FrmNoExchNo
                         '第１筆資料,先作截至上一月止資料
                         AllDt = .NewRow()
                         AllDt("GroupNo") = j
-                        AllDt("GBAL4PlanName") = .Rows(i - 3)("GBAL4PlanName") & _
-                                                 Chr(13) & Chr(10) & .Rows(i - 3)("GBAOulCode") & _
-                                                 "00" & .Rows(i - 3)("GBAOulName")
+                        AllDt("GBAL4PlanName") = lastRow("GBAL4PlanName") & _
+                                                 Chr(13) & Chr(10) & lastRow("GBAOulCode") & _
+                                                 "00" & lastRow("GBAOulName")
                         AllDt("GBAOulName") = "截至本月止"
                         AllDt("acvMoney") = sum6
                         .Rows.InsertAt(AllDt, i)
@@ -304,6 +305,7 @@ Partial Class FrmNoExchNo
                     End If
 
                     If i = .Rows.Count - 1 Then
+                        Dim lastRow As DataRow = .Rows(i)   ' the closing group's last detail row, before any total is inserted
                         '統計小計
                         If sum4 > 0 Then
                             AllDt = .NewRow()
@@ -329,9 +331,9 @@ Partial Class FrmNoExchNo
                         '作截至上一月止
                         AllDt = .NewRow()
                         AllDt("GroupNo") = j
-                        AllDt("GBAL4PlanName") = .Rows(i - 2)("GBAL4PlanName") & _
-                                                 Chr(13) & Chr(10) & .Rows(i - 2)("GBAOulCode") &
-                                                 "00" & .Rows(i - 2)("GBAOulName")
+                        AllDt("GBAL4PlanName") = lastRow("GBAL4PlanName") & _
+                                                 Chr(13) & Chr(10) & lastRow("GBAOulCode") &
+                                                 "00" & lastRow("GBAOulName")
                         AllDt("GBAOulName") = "截至本月止"
                         AllDt("acvMoney") = sum6
                         .Rows.Add(AllDt)
@@ -383,6 +385,7 @@ Partial Class FrmNoExchNo
                     End If
                     If ((old5PlanCode <> .Rows(i)("GBCL5PlanCode") And
                          i > 0)) Then
+                        Dim lastRow As DataRow = .Rows(i - 1)   ' the closing group's last detail row, before any total is inserted
 
                         '統計小計
                         If sum4 > 0 Then
@@ -411,9 +414,9 @@ Partial Class FrmNoExchNo
                         '第１筆資料,先作截至上一月止資料
                         AllDt = .NewRow()
                         AllDt("GroupNo") = j
-                        AllDt("GBCL4PlanName") = .Rows(i - 3)("GBCL4PlanName") & _
-                                                 Chr(13) & Chr(10) & .Rows(i - 3)("GBCOulCode") & _
-                                                 "00" & .Rows(i - 3)("GBCOulName")
+                        AllDt("GBCL4PlanName") = lastRow("GBCL4PlanName") & _
+                                                 Chr(13) & Chr(10) & lastRow("GBCOulCode") & _
+                                                 "00" & lastRow("GBCOulName")
                         AllDt("GBCOulName") = "截至本月止"
                         AllDt("acvMoney") = sum6
                         .Rows.InsertAt(AllDt, i)
@@ -478,6 +481,7 @@ Partial Class FrmNoExchNo
                         End If
                     End If
                     If i = .Rows.Count - 1 Then
+                        Dim lastRow As DataRow = .Rows(i)   ' the closing group's last detail row, before any total is inserted
                         '統計小計
                         If sum4 > 0 Then
                             AllDt = .NewRow()
@@ -503,9 +507,9 @@ Partial Class FrmNoExchNo
                         '作截至上一月止
                         AllDt = .NewRow()
                         AllDt("GroupNo") = j
-                        AllDt("GBCL4PlanName") = .Rows(i - 2)("GBCL4PlanName") &
-                                                 Chr(13) & Chr(10) & .Rows(i - 2)("GBCOulCode") &
-                                                 "00" & .Rows(i - 2)("GBCOulName")
+                        AllDt("GBCL4PlanName") = lastRow("GBCL4PlanName") &
+                                                 Chr(13) & Chr(10) & lastRow("GBCOulCode") &
+                                                 "00" & lastRow("GBCOulName")
                         AllDt("GBCOulName") = "截至本月止"
                         AllDt("acvMoney") = sum6
                         .Rows.Add(AllDt)

@@ -213,6 +213,7 @@ Public Class FrmPrint02
                 End If
                 ' An L5 plan change (not on the first row) closes the previous plan's group.
                 If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBAL5PlanCode") & "" And intCnt > 0 Then
+                    Dim lastRow As DataRow = tmpDt.Rows(intCnt - 1)   ' the closing group's last detail row, before any total is inserted
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -250,10 +251,9 @@ Public Class FrmPrint02
 
                     Dim newRow2 As DataRow = tmpDt.NewRow()
                     newRow2("GroupNo") = intGroupNo
-                    ' With both subtotals just inserted, intCnt-1 and intCnt-2 are those two
-                    ' rows, and intCnt-3 is the last detail row of the closing group. That
-                    ' row's plan and outlay name label the to-date total.
-                    newRow2("GBAL4PlanName") = tmpDt.Rows(intCnt - 3)("GBAL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 3)("GBAOulCode") & "00" & tmpDt.Rows(intCnt - 3)("GBAOulName")
+                    ' The closing group's last detail row labels the to-date total with its plan
+                    ' and outlay name.
+                    newRow2("GBAL4PlanName") = lastRow("GBAL4PlanName") & vbNewLine & lastRow("GBAOulCode") & "00" & lastRow("GBAOulName")
                     newRow2("GBAOulName") = "截至本月止"
                     newRow2("acvMoney") = dblAllTollMoney
 
@@ -344,6 +344,7 @@ Public Class FrmPrint02
                 ' rows are appended with Add, after that row, instead of inserted before
                 ' it.
                 If intCnt = tmpDt.Rows.Count - 1 Then
+                    Dim lastRow As DataRow = tmpDt.Rows(intCnt)   ' the closing group's last detail row, before any total is inserted
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -374,7 +375,7 @@ Public Class FrmPrint02
 
                     Dim newRow3 As DataRow = tmpDt.NewRow()
                     newRow3("GroupNo") = intGroupNo
-                    newRow3("GBAL4PlanName") = tmpDt.Rows(intCnt - 2)("GBAL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBAOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBAOulName")
+                    newRow3("GBAL4PlanName") = lastRow("GBAL4PlanName") & vbNewLine & lastRow("GBAOulCode") & "00" & lastRow("GBAOulName")
                     newRow3("GBAOulName") = "截至本月止"
                     newRow3("acvMoney") = dblAllTollMoney
 
@@ -431,6 +432,7 @@ Public Class FrmPrint02
                 End If
 
                 If strGBAL5PlanCode <> tmpDt.Rows(intCnt)("GBCL5PlanCode") And intCnt > 0 Then
+                    Dim lastRow As DataRow = tmpDt.Rows(intCnt - 1)   ' the closing group's last detail row, before any total is inserted
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -462,9 +464,8 @@ Public Class FrmPrint02
 
                     Dim newRow2 As DataRow = tmpDt.NewRow()
                     newRow2("GroupNo") = intGroupNo
-                    ' Offset 3 skips the two subtotals just inserted and reaches the last
-                    ' detail row of the closing group.
-                    newRow2("GBCL4PlanName") = tmpDt.Rows(intCnt - 3)("GBCL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 3)("GBCOulCode") & "00" & tmpDt.Rows(intCnt - 3)("GBCOulName")
+                    ' The closing group's last detail row labels the to-date total.
+                    newRow2("GBCL4PlanName") = lastRow("GBCL4PlanName") & vbNewLine & lastRow("GBCOulCode") & "00" & lastRow("GBCOulName")
                     newRow2("GBCOulName") = "截至本月止"   '為了與暫付及實支報表排版相同，原為'小計'
                     newRow2("acvMoney") = dblAllTollMoney
 
@@ -540,6 +541,7 @@ Public Class FrmPrint02
                 End If
 
                 If intCnt = tmpDt.Rows.Count - 1 Then
+                    Dim lastRow As DataRow = tmpDt.Rows(intCnt)   ' the closing group's last detail row, before any total is inserted
 
                     If dblBgtDepTollMoney > 0 Then '要插入部門小計
 
@@ -568,7 +570,7 @@ Public Class FrmPrint02
 
                     Dim newRow3 As DataRow = tmpDt.NewRow()
                     newRow3("GroupNo") = intGroupNo
-                    newRow3("GBCL4PlanName") = tmpDt.Rows(intCnt - 2)("GBCL4PlanName") & vbNewLine & tmpDt.Rows(intCnt - 2)("GBCOulCode") & "00" & tmpDt.Rows(intCnt - 2)("GBCOulName")
+                    newRow3("GBCL4PlanName") = lastRow("GBCL4PlanName") & vbNewLine & lastRow("GBCOulCode") & "00" & lastRow("GBCOulName")
                     newRow3("GBCOulName") = "截至本月止"
                     newRow3("acvMoney") = dblAllTollMoney
 

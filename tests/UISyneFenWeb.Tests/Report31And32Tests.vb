@@ -54,6 +54,15 @@ Public Class Report31And32Tests
         End If
     End Sub
 
+    ' Plan T13J holds only doc 8: a correction line of -10 whose split lines come to -20, so it is
+    ' listed (-10 less -20 is above zero) and its plan closes with no positive total.
+    Private Shared Sub SeedCorrection()
+        TestDb.Exec("Insert Into codPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnLevel, plnLevelEnd) Values (@p0, 'T13J', N'T13計畫丁', 4, 4), (@p0, 'T13J01', N'T13分支丁', 5, 5)", Year)
+        Doc(8, "T13J01", Year, "T13101", "T13D1", 5, 1, -10, "0", Nothing, "T13J01", "T13101")
+        TestDb.Exec("Insert Into actPayVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acvMoney) " &
+                    "Values (@p0, 8, 1, 0, 0, 0, 0, @p0, 1, 1, 1, 1, -20)", Year)
+    End Sub
+
     ' Signs in, opens the menu entry, sets the filters and prints; the download must be file.
     Private Shared Function Print(page As String, file As String, Optional values As Dictionary(Of String, String) = Nothing) As SiteClient
         Dim c = SiteClient.SignIn(CStr(Year))
@@ -100,6 +109,10 @@ Public Class Report31And32Tests
         ' the unit applies to the plan's rows too: doc 3 (T13D2) stays out
         c = Print("FrmPrint02.aspx?MenuID=101", "Report31-1.xls", Values("DDLPlan", Year & ":T13A", "DDLBgtDep", "T13D1"))
         Assert.Equal("T13W6-0:60 T13W1-0:100 T13W2-0:200 小計:360 合計:360 截至本月止:360", Sheet(c, GBC, "acvMoney"))
+        SeedCorrection()
+        c = Print("FrmPrint02.aspx?MenuID=101", "Report31-1.xls", Values("DDLPlan", Year & ":T13J"))
+        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBC, "acvMoney"))
+        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBCL4PlanName")))
     End Sub
 
     <Fact>
@@ -111,6 +124,10 @@ Public Class Report31And32Tests
         ' T132 is doc 3's GBC outlay and the GBA outlay of docs 4 and 5
         c = Print("FrmPrint02.aspx?MenuID=102", "Report31-2.xls", Values("DDLOul", Year & ":T132"))
         Assert.Equal("T13W3-0:300 小計:300 合計:300 截至本月止:300 | T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBA, "acvMoney"))
+        SeedCorrection()
+        c = Print("FrmPrint02.aspx?MenuID=102", "Report31-2.xls", Values("DDLPlan", Year & ":T13J"))
+        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBA, "acvMoney"))
+        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBAL4PlanName")))
     End Sub
 
     <Fact>
@@ -137,6 +154,10 @@ Public Class Report31And32Tests
                      "T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBC, "acvMoney"))
         c = Print("FrmNoExchNo.aspx?MenuID=111", "Report31-1.xls", Values("TBEDate", Year & "/3/31", "DDLPlan", "A")) ' 全部(本年度)
         Assert.Equal("T13W1-0:100 小計:100 合計:100 截至本月止:100 | T13W4-0:400 小計:400 合計:400 截至本月止:400", Sheet(c, GBC, "acvMoney"))
+        SeedCorrection()
+        c = Print("FrmNoExchNo.aspx?MenuID=111", "Report31-1.xls", Values("DDLPlan", Year & ":T13J"))
+        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBC, "acvMoney"))
+        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBCL4PlanName")))
     End Sub
 
     <Fact>
@@ -147,6 +168,10 @@ Public Class Report31And32Tests
                      "T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBA, "acvMoney"))
         c = Print("FrmNoExchNo.aspx?MenuID=112", "Report31-2.xls", Values("DDLPlan", "B")) ' 全部(以前年度)
         Assert.Equal("T13W6-0:60 小計:60 合計:60 截至本月止:60", Sheet(c, GBA, "acvMoney"))
+        SeedCorrection()
+        c = Print("FrmNoExchNo.aspx?MenuID=112", "Report31-2.xls", Values("DDLPlan", Year & ":T13J"))
+        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBA, "acvMoney"))
+        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBAL4PlanName")))
     End Sub
 
     <Fact>
