@@ -257,9 +257,9 @@ Partial Class FrmListRptDtl
                         "                           And IsNull(DS.acpPayYear,0)= R6.acpPayYear  And IsNull(DS.acpPayNo,0)= R6.acpPayNo And R6.acvSubNo=IsNull(DS.acvSubNo,0) " & vbCrLf & _
                         "                           And IsNull(DS.acpPayNo1,0)= R6.acpPayNo1  And R6.acvSubNo1=IsNull(DS.acvSubNo1,0) " & vbCrLf
         ElseIf DDLRptName.SelectedValue = "7" Then
-            ' Report7 is matched on acmNo directly rather than through acmNoPrv. The other key
-            ' parts follow the same 0-for-null rule as Report6.
-            strSql = strSql & " Left Join Report7 R7 On DS.acmYear=R7.acmYear And DS.acmNo = R7.acmNo And R7.acvNo=ISNULL(DS.acvNo,0) " & vbCrLf & _
+            ' Report7 is matched as Report6 is: both sides fall back from acmNoPrv to acmNo, and
+            ' the other key parts follow the same 0-for-null rule.
+            strSql = strSql & " Left Join Report7 R7 On DS.acmYear=R7.acmYear And IsNull(DS.acmNoPrv, DS.acmNo)=IsNull(R7.acmNoPrv, R7.acmNo) And R7.acvNo=ISNULL(DS.acvNo,0) " & vbCrLf & _
                         "                           And IsNull(DS.acmNo1,0)= R7.acmNo1   And  R7.acvNo1=ISNULL(DS.acvNo1,0) " & vbCrLf & _
                         "                           And IsNull(DS.acmNo2,0)= R7.acmNo2  And  R7.acvNo2=ISNULL(DS.acvNo2,0) " & vbCrLf & _
                         "                           And IsNull(DS.acpPayYear,0)= R7.acpPayYear And IsNull(DS.acpPayNo,0)= R7.acpPayNo  And R7.acvSubNo=ISNULL(DS.acvSubNo,0) " & vbCrLf & _
@@ -588,7 +588,7 @@ Partial Class FrmListRptDtl
                         "                           And IsNull(PV.acpPayYear,0)= R6.acpPayYear And IsNull(PV.acpPayNo,0)= R6.acpPayNo And R6.acvSubNo=IsNull(PV.acvSubNo, 0) " & vbCrLf & _
                         "                           And IsNull(PV1.acpPayNo1,0)= R6.acpPayNo1 And R6.acvSubNo1=IsNull(PV1.acvSubNo1, 0)  " & vbCrLf
         ElseIf DDLRptName.SelectedValue = "7" Then
-            strSql = strSql & " Left Join Report7 R7 On PV.acmYear=R7.acmYear And IsNull(PV.acmNo, PV.acmNo)=IsNull(R7.acmNoPrv, R7.acmNo) And R7.acvNo=IsNull(PV.acvNo,0) " & vbCrLf & _
+            strSql = strSql & " Left Join Report7 R7 On PV.acmYear=R7.acmYear And IsNull(PV.acmNoPrv, PV.acmNo)=IsNull(R7.acmNoPrv, R7.acmNo) And R7.acvNo=IsNull(PV.acvNo,0) " & vbCrLf & _
                         "                           And IsNull(PV.acmNo1,0)= R7.acmNo1 And  R7.acvNo1=IsNull(PV.acvNo1,0) " & vbCrLf & _
                         "                           And IsNull(PV.acmNo2,0)= R7.acmNo2 And  R7.acvNo2=IsNull(PV.acvNo2,0)" & vbCrLf & _
                         "                           And IsNull(PV.acpPayYear,0)= R7.acpPayYear And IsNull(PV.acpPayNo,0)= R7.acpPayNo And R7.acvSubNo= IsNull(PV.acvSubNo,0) " & vbCrLf & _

@@ -95,6 +95,14 @@ Public Class ListRptDtlTests
             Assert.Equal("0", done(0)(2))
             Assert.Equal("T11002,T11004", Words(Query(c, Form("DDLStatus", "1"))))
         Next
+        ' T11003's pay line moves to record 13 (head 3); its report-7 answers, saved under record 3,
+        ' are still found in both modes.
+        TestDb.Exec("Update actPayVisa Set acmNo=13, acmNoPrv=3 Where acmYear=107 And acmNo=3; " &
+                    "Insert Into Report7 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acmNoPrv, subsidy_y, finish_y, bgt_y, check_y) " &
+                    "Values (107, 3, 1, 0, 0, 0, 0, 107, 1, 1, 0, 0, 3, 'V', 'V', 'V', 'V')")
+        c.GetPage(Pages(0))
+        Assert.Equal("T11003", Words(Query(c, Form("DDLRptName", "7", "DDLStatus", "0"))))
+        Assert.Equal("T11003", Words(Query(c, Form("CBShowType", "on", "TBBDate", "", "TBEDate", ""))))
     End Sub
 
     <Fact>
