@@ -175,7 +175,8 @@ Public Class BLLSubOul
     End Function
     ''' <summary>
     ''' Returns link rows filtered by whichever of version, sub-category and outlay are supplied.
-    ''' The extra select, where and order text also goes into the SQL builder.
+    ''' The extra select, where and order text also goes into the SQL builder. The read runs on the
+    ''' caller's command, connection and transaction when they are given.
     ''' </summary>
     Function GetSelectData(Optional ByVal parCodCodeVer As Integer = 0, Optional ByVal parSubCatCode As String = Nothing, _
                     Optional ByVal parOutlayCode As String = Nothing, _
@@ -213,8 +214,8 @@ Public Class BLLSubOul
             Dim cmTmp As SqlClient.SqlCommand
             ' The filter values go both into the parameter list and into the SQL builder. Keep the
             ' skip rules above in step with the text it builds.
-            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.GetSelectSql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters)
-            Return MsDbFun.GetDbTable(cmTmp)
+            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.GetSelectSql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters, , , parSqlCm)
+            Return MsDbFun.GetDbTable(cmTmp, parCn, parTrans)
         Catch ex As Exception
             Throw ex
         Finally
@@ -260,8 +261,8 @@ Public Class BLLSubOul
             End If
 
             Dim cmTmp As SqlClient.SqlCommand
-            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.LoadSelecteOutlaySql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters)
-            Return MsDbFun.GetDbTable(cmTmp)
+            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.LoadSelecteOutlaySql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters, , , parSqlCm)
+            Return MsDbFun.GetDbTable(cmTmp, parCn, parTrans)
         Catch ex As Exception
             Throw ex
         Finally
@@ -303,8 +304,8 @@ Public Class BLLSubOul
             End If
 
             Dim cmTmp As SqlClient.SqlCommand
-            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.LoadUnSelectOutlaySql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters)
-            Return MsDbFun.GetDbTable(cmTmp)
+            cmTmp = SqlDBTool.CreateSqlCommand(DALSubOul.LoadUnSelectOutlaySql(parCodCodeVer, parSubCatCode, parOutlayCode, parSelectTxt, parWhereTxt, parOrderTxt), parameters, , , parSqlCm)
+            Return MsDbFun.GetDbTable(cmTmp, parCn, parTrans)
         Catch ex As Exception
             Throw ex
         Finally
