@@ -95,7 +95,7 @@ Partial Public Class ReportClass
         End If
 
         If parAcpPayName <> Nothing Then
-            aTxt += " And IsNull(IsNull(P.acpPayName, M1.acmPayName), M.acmPayName) Like @parAcpPayName "
+            aTxt += " And IsNull(IsNull(DS.acpPayName, M1.acmPayName), M.acmPayName) Like @parAcpPayName "
         End If
         Dim aGroup As String
         aGroup = GetGroupStr(parGroupTxt)
@@ -299,7 +299,7 @@ Partial Public Class ReportClass
         End If
 
         If parAcpPayName <> Nothing Then
-            aTxt += " And IsNull(IsNull(P.acpPayName, M1.acmPayName), M.acmPayName) Like @parAcpPayName "
+            aTxt += " And IsNull(IsNull(DS.acpPayName, M1.acmPayName), M.acmPayName) Like @parAcpPayName "
         End If
         Dim aGroup As String
         aGroup = GetGroupStr(parGroupTxt)

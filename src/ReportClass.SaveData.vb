@@ -113,14 +113,14 @@ Partial Public Class ReportClass
                     End If
 
                     mrow("OulName") = strMyOulName & "小計"
-                    mrow("FootMemo") = mdv(0)("FootMemo")
+                    mrow("FootMemo") = mdv(i - 1)("FootMemo")
                     mrow("Pay") = dblMyPay1
                     mrow("RealPay") = dblMyRealPay1
                     mrow("TempPay") = dblMyTempPay1
                     mrow("KeepMoney") = dblMyKeep1
                     mrow("TotalMoney") = dblMyAll1
                     mrow("ReturnMoney") = dblMyReturn1
-                    mrow("oulYear") = mdv(0)("acvOutlayYear")
+                    mrow("oulYear") = mdv(i - 1)("acvOutlayYear")
                     parAimDT.Rows.Add(mrow)
 
 
@@ -190,14 +190,14 @@ Partial Public Class ReportClass
                     End If
 
                     mrow("OulName") = strMyOulName & "小計"
-                    mrow("FootMemo") = mdv(0)("FootMemo")
+                    mrow("FootMemo") = mdv(i - 1)("FootMemo")
                     mrow("Pay") = dblMyPay1
                     mrow("RealPay") = dblMyRealPay1
                     mrow("TempPay") = dblMyTempPay1
                     mrow("KeepMoney") = dblMyKeep1
                     mrow("TotalMoney") = dblMyAll1
                     mrow("ReturnMoney") = dblMyReturn1
-                    mrow("oulYear") = mdv(0)("acvOutlayYear")
+                    mrow("oulYear") = mdv(i - 1)("acvOutlayYear")
                     parAimDT.Rows.Add(mrow)
 
                     dblMyPay1 = 0

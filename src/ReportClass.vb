@@ -20,25 +20,26 @@ Imports DB.Base.BIZ
 Partial Public Class ReportClass
     ''' <summary>
     ''' Grand totals shared by all years. This method only resets and reads them, and the 總計 row
-    ''' takes their final values.
+    ''' takes their final values. Each request thread keeps its own totals, so two reports built at
+    ''' once do not add into each other.
     ''' </summary>
-    Private Shared dblMyTotalPay As Double
-    Private Shared dblMyTotalRealPay As Double '實撥數
-    Private Shared dblMyTotalTempPay As Double '暫付款
-    Private Shared dblMyTotalKeep As Double
-    Private Shared dblMyTotalAll As Double
-    Private Shared dblMyTotalReturn As Double
+    <ThreadStatic> Private Shared dblMyTotalPay As Double
+    <ThreadStatic> Private Shared dblMyTotalRealPay As Double '實撥數
+    <ThreadStatic> Private Shared dblMyTotalTempPay As Double '暫付款
+    <ThreadStatic> Private Shared dblMyTotalKeep As Double
+    <ThreadStatic> Private Shared dblMyTotalAll As Double
+    <ThreadStatic> Private Shared dblMyTotalReturn As Double
 
     ''' <summary>
     ''' Running totals for the year section being built. The 年總計 row written after each pass takes
     ''' their values.
     ''' </summary>
-    Private Shared dblMyTotalYearPay As Double
-    Private Shared dblMyTotalRealYearPay As Double
-    Private Shared dblMyTotalTempYearPay As Double
-    Private Shared dblMyTotalYearKeep As Double
-    Private Shared dblMyTotalYearAll As Double
-    Private Shared dblMyTotalYearReturn As Double
+    <ThreadStatic> Private Shared dblMyTotalYearPay As Double
+    <ThreadStatic> Private Shared dblMyTotalRealYearPay As Double
+    <ThreadStatic> Private Shared dblMyTotalTempYearPay As Double
+    <ThreadStatic> Private Shared dblMyTotalYearKeep As Double
+    <ThreadStatic> Private Shared dblMyTotalYearAll As Double
+    <ThreadStatic> Private Shared dblMyTotalYearReturn As Double
     ''' <summary>
     ''' Builds the report table with the category rows of every year section, then one 年總計 row per
     ''' year, then one 總計 row at the end. Zero or Nothing in an optional argument leaves that filter
@@ -330,6 +331,8 @@ Partial Public Class ReportClass
         End With
 
         dblMyTotalPay = 0
+        dblMyTotalRealPay = 0
+        dblMyTotalTempPay = 0
         dblMyTotalKeep = 0
         dblMyTotalAll = 0
         dblMyTotalReturn = 0
@@ -367,7 +370,8 @@ Partial Public Class ReportClass
         End If
 
 
-        Dim dt_sort As DataTable
+        Dim dt_sort As DataTable = New DataSetHelper().SelectDistinct(dtR.TableName, dtR, "acvOutlayYear")
+        dt_sort.DefaultView.Sort = " acvOutlayYear "
         Dim i As Integer
         Dim iColorVal As Integer
 
@@ -386,7 +390,7 @@ Partial Public Class ReportClass
                         dt_code.Rows(i)("SubCatName"),
                         IIf(dt_code.Rows(i)("SubCatLevel") = 1, True, False), iColorVal)
             Else
-                myDT = InsertSubTotalV1(Left(dt_code.Rows(i)("SubCatCode") & "0000", 6), myDT, dt_code.Rows(i)("SubCatCode"), dt_code.Rows(i)("SubCatName"), IIf(dt_code.Rows(i)("SubCatLevel") = 1, True, False), iColorVal, dt_sort.DefaultView(dt_sort.DefaultView.Count - 1)("acvOutlayYear"))
+                myDT = InsertSubTotalV1(Left(dt_code.Rows(i)("SubCatCode") & "0000", 6), myDT, dt_code.Rows(i)("SubCatCode"), dt_code.Rows(i)("SubCatName"), IIf(dt_code.Rows(i)("SubCatLevel") = 1, True, False), iColorVal, If(dt_sort.DefaultView.Count > 0, dt_sort.DefaultView(dt_sort.DefaultView.Count - 1)("acvOutlayYear"), 0))
 
             End If
         Next
@@ -408,7 +412,9 @@ Partial Public Class ReportClass
         myRow("TotalMoney") = dblMyTotalAll
         myRow("ReturnMoney") = dblMyTotalReturn
         myRow("ColorVal") = 15
-        myRow("FootMemo") = dtR.Rows(0)("FootMemo")
+        If dtR.Rows.Count > 0 Then
+            myRow("FootMemo") = dtR.Rows(0)("FootMemo")
+        End If
         myDT.Rows.Add(myRow)
         Return myDT
     End Function
