@@ -345,7 +345,6 @@ Partial Public Class FrmRptMemo
 
         TBOrderTxt.Value = strOrder
 
-        Dim objQuery As New BLLcodReportMemo
         DataGrid1.DataSource = LoadGrid1Data(, , , TBFindSql.Value, strOrder)
         DataGrid1.DataBind()
     End Sub
