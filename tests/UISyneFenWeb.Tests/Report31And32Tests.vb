@@ -63,6 +63,14 @@ Public Class Report31And32Tests
                     "Values (@p0, 8, 1, 0, 0, 0, 0, @p0, 1, 1, 1, 1, -20)", Year)
     End Sub
 
+    ' Prints plan T13J after SeedCorrection: the to-date row carries doc 8's plan and outlay label.
+    Private Shared Sub PrintCorrection(page As String, file As String, cols As String(), planCol As String)
+        SeedCorrection()
+        Dim c = Print(page, file, Values("DDLPlan", Year & ":T13J"))
+        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, cols, "acvMoney"))
+        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf(planCol)))
+    End Sub
+
     ' Signs in, opens the menu entry, sets the filters and prints; the download must be file.
     Private Shared Function Print(page As String, file As String, Optional values As Dictionary(Of String, String) = Nothing) As SiteClient
         Dim c = SiteClient.SignIn(CStr(Year))
@@ -109,10 +117,7 @@ Public Class Report31And32Tests
         ' the unit applies to the plan's rows too: doc 3 (T13D2) stays out
         c = Print("FrmPrint02.aspx?MenuID=101", "Report31-1.xls", Values("DDLPlan", Year & ":T13A", "DDLBgtDep", "T13D1"))
         Assert.Equal("T13W6-0:60 T13W1-0:100 T13W2-0:200 小計:360 合計:360 截至本月止:360", Sheet(c, GBC, "acvMoney"))
-        SeedCorrection()
-        c = Print("FrmPrint02.aspx?MenuID=101", "Report31-1.xls", Values("DDLPlan", Year & ":T13J"))
-        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBC, "acvMoney"))
-        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBCL4PlanName")))
+        PrintCorrection("FrmPrint02.aspx?MenuID=101", "Report31-1.xls", GBC, "GBCL4PlanName")
     End Sub
 
     <Fact>
@@ -124,10 +129,7 @@ Public Class Report31And32Tests
         ' T132 is doc 3's GBC outlay and the GBA outlay of docs 4 and 5
         c = Print("FrmPrint02.aspx?MenuID=102", "Report31-2.xls", Values("DDLOul", Year & ":T132"))
         Assert.Equal("T13W3-0:300 小計:300 合計:300 截至本月止:300 | T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBA, "acvMoney"))
-        SeedCorrection()
-        c = Print("FrmPrint02.aspx?MenuID=102", "Report31-2.xls", Values("DDLPlan", Year & ":T13J"))
-        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBA, "acvMoney"))
-        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBAL4PlanName")))
+        PrintCorrection("FrmPrint02.aspx?MenuID=102", "Report31-2.xls", GBA, "GBAL4PlanName")
     End Sub
 
     <Fact>
@@ -154,10 +156,7 @@ Public Class Report31And32Tests
                      "T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBC, "acvMoney"))
         c = Print("FrmNoExchNo.aspx?MenuID=111", "Report31-1.xls", Values("TBEDate", Year & "/3/31", "DDLPlan", "A")) ' 全部(本年度)
         Assert.Equal("T13W1-0:100 小計:100 合計:100 截至本月止:100 | T13W4-0:400 小計:400 合計:400 截至本月止:400", Sheet(c, GBC, "acvMoney"))
-        SeedCorrection()
-        c = Print("FrmNoExchNo.aspx?MenuID=111", "Report31-1.xls", Values("DDLPlan", Year & ":T13J"))
-        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBC, "acvMoney"))
-        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBCL4PlanName")))
+        PrintCorrection("FrmNoExchNo.aspx?MenuID=111", "Report31-1.xls", GBC, "GBCL4PlanName")
     End Sub
 
     <Fact>
@@ -168,10 +167,7 @@ Public Class Report31And32Tests
                      "T13W4-0:400 T13W5-0:50 小計:450 合計:450 截至本月止:450", Sheet(c, GBA, "acvMoney"))
         c = Print("FrmNoExchNo.aspx?MenuID=112", "Report31-2.xls", Values("DDLPlan", "B")) ' 全部(以前年度)
         Assert.Equal("T13W6-0:60 小計:60 合計:60 截至本月止:60", Sheet(c, GBA, "acvMoney"))
-        SeedCorrection()
-        c = Print("FrmNoExchNo.aspx?MenuID=112", "Report31-2.xls", Values("DDLPlan", Year & ":T13J"))
-        Assert.Equal("T13W8-0:-10 截至本月止:-10", Sheet(c, GBA, "acvMoney"))
-        Assert.Matches("^T13計畫丁\s*T13分支丁\s*T13100T13業務費$", c.Rows().Last()(c.Rows()(0).IndexOf("GBAL4PlanName")))
+        PrintCorrection("FrmNoExchNo.aspx?MenuID=112", "Report31-2.xls", GBA, "GBAL4PlanName")
     End Sub
 
     <Fact>
