@@ -252,7 +252,10 @@ Partial Public Class ReportClass
                             tmpPlanCode = parPlanCode
                         End If
                         .Add(New SqlParameter("@parPlanCode", VarChar))
-                        dbCmp.Parameters("@parPlanCode").Value = tmpPlanCode
+                        dbCmp.Parameters("@parPlanCode").Value = tmpPlanCode & "%"
+                    End If
+                    If parPlanCode = "A" OrElse parPlanCode = "B" Then
+                        .Add(New SqlParameter("@parAcmBgtKind", VarChar)).Value = IIf(parPlanCode = "A", "0", "1")
                     End If
                     If parOulCode <> Nothing Then
                         Dim tmpOulYear, tmpOulCode As String

@@ -41,7 +41,7 @@ Partial Public Class ReportClass
                     If parPlanCode <> Nothing Then
                         Dim vYear, vCode As String
                         ' A colon after the first character splits "year:code", and only the code
-                        ' is sent. With the colon at position 0 the whole string is used.
+                        ' is sent, as a prefix. With the colon at position 0 the whole string is used.
                         If parPlanCode.IndexOf(":") > 0 Then
                             vYear = parPlanCode.Split(":")(0)
                             vCode = parPlanCode.Split(":")(1)
@@ -50,7 +50,7 @@ Partial Public Class ReportClass
                             vCode = parPlanCode
                         End If
                         .Add(New SqlParameter("@parPlanCode", SqlDbType.VarChar))
-                        MyComm.Parameters("@parPlanCode").Value = vCode
+                        MyComm.Parameters("@parPlanCode").Value = vCode & "%"
                     End If
 
                     If parOulCode <> Nothing Then
